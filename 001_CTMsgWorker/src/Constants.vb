@@ -150,4 +150,23 @@ Public Class Constants
         AssumedCommErr = 15001
     End Enum
 
+    ''' <summary>
+    ''' A web's LogLevel setting; LogUtil writes 1 to 4 as Error, Warn, Info and Verbose.
+    ''' </summary>
+    Public Enum LogLevel
+        Errors = 1
+        Warnings = 2
+        Info = 3
+        DetailedDebug = 4
+    End Enum
+
+    ''' <summary>
+    ''' The codes with which the routine host refuses a session in ObtainSession.
+    ''' </summary>
+    Public Enum ObtainSessionRejectReason
+        BlankInstance = 1
+        BlankApplication = 2
+        UnknownInstance = 3
+    End Enum
+
 End Class

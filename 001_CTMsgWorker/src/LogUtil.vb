@@ -151,7 +151,7 @@ Public Class LogUtil
                         System.IO.Directory.CreateDirectory(sDirname)
                     End If
                 Catch ex As Exception
-                    CTCommon.LogUtil.LogOutputGeneric("Error creating directory: " & sDirname & "; " & ex.Message)
+                    LogUtil.LogOutputGeneric("Error creating directory: " & sDirname & "; " & ex.Message)
                 End Try
 
                 ' The lock serialises this process's threads on the shared file; other

@@ -119,8 +119,8 @@ Public Class MsgWorker
             End If
             sErrorMsg = String.Empty
 
-            If Not Common.UserIsInCTCliUsersGrp(oUserWPrincipal, sErrorMsg) Then
-                sMissingMemberships = sMissingMemberships & "; user is not a member of the CTSIPC_CliUsers group (" & sErrorMsg & ")"
+            If Not Common.UserIsInCTActorsGrp(oUserWPrincipal, sErrorMsg) Then
+                sMissingMemberships = sMissingMemberships & "; user is not a member of the CTSIPC_Actors group (" & sErrorMsg & ")"
             End If
 
             sErrorMsg = String.Empty

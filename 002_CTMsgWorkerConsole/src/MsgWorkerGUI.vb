@@ -394,6 +394,7 @@ Public Class MsgWorkerGUI
             For iPos = 0 To cbWeb.Items.Count - 1
                 If CStr(cbWeb.Items(iPos)).ToUpper = msAddWebReturnedWebName.ToUpper Then
                     cbWeb.SelectedIndex = iPos
+                    miSelWebIndex = iPos
                     Exit For
                 End If
             Next
@@ -545,6 +546,7 @@ Public Class MsgWorkerGUI
             If cbWeb.Items.Count > 0 Then
                 mbNoOpChangeInProg = True
                 cbWeb.SelectedIndex = 0
+                miSelWebIndex = 0
                 LoadWebSettingsFromXML(CStr(cbWeb.Items(0)))
                 mbNoOpChangeInProg = False
             Else
