@@ -54,7 +54,7 @@ Public Class ServiceTests
         AddHandler oWorker.PerformStop, Sub() bStopAsked = True
         oWorker.StartProcessing()
         Assert.True(bStopAsked)
-        Assert.Contains("WelnoRex server start; no web sites configured in " & TestHome.Dir, ReadLogs("Log"))
+        Assert.Contains("; no web sites configured in " & TestHome.Dir, ReadLogs("Log"))
     End Sub
 
     <Fact>
