@@ -37,10 +37,6 @@ Public Class PeerSite
         oThread.Start()
     End Sub
 
-    Public Sub [Stop]()
-        moListener.Close()
-    End Sub
-
     ''' <summary>
     ''' Answers one call at a time, so the pages never work on the same files together.
     ''' </summary>
@@ -69,25 +65,31 @@ Public Class PeerSite
     ''' </summary>
     Private Function Answer(ByVal sPage As String, ByVal abBody() As Byte) As Byte()
         Dim oOut As New XmlDocument
-        Select Case sPage
-            Case "ctretrieverequests.php" : oOut.LoadXml("<ReqRet><AckAcks /><NewRequests /><Errs /></ReqRet>")
-            Case "ctacceptresponse.php" : oOut.LoadXml("<AcRespRet><Ret>false</Ret><Errs /></AcRespRet>")
-            Case "ctpurgefiles.php" : oOut.LoadXml("<PurgeRet><Ret>false</Ret><Errs /></PurgeRet>")
-            Case "ctinstall.php" : oOut.LoadXml("<RetStruct><Ret>false</Ret><Errs /></RetStruct>")
-            Case "ctacceptfile.php" : oOut.LoadXml("<AccFile><Ret>false</Ret><FileName /><Errs /></AccFile>")
-            Case "ctlistfiles.php" : oOut.LoadXml("<ListFiles><Files /><Dirs /><Errs /></ListFiles>")
-            Case "ctgetfile.php" : oOut.LoadXml("<GetFile><Errs /></GetFile>")
-            Case Else : Return Nothing
-        End Select
         Try
             Select Case sPage
-                Case "ctretrieverequests.php" : RetrieveRequests(FormField(abBody, "acks"), oOut)
-                Case "ctacceptresponse.php" : AcceptResponse(FormField(abBody, "resp"), oOut)
-                Case "ctpurgefiles.php" : PurgeFiles(FormField(abBody, "purge"), oOut)
-                Case "ctinstall.php" : Install(abBody, oOut)
-                Case "ctacceptfile.php" : AcceptFile(abBody, oOut)
-                Case "ctlistfiles.php" : ListFiles(FormField(abBody, "lfiles"), oOut)
-                Case "ctgetfile.php" : Return GetFile(FormField(abBody, "gfile"))
+                Case "ctretrieverequests.php"
+                    oOut.LoadXml("<ReqRet><AckAcks /><NewRequests /><Errs /></ReqRet>")
+                    RetrieveRequests(FormField(abBody, "acks"), oOut)
+                Case "ctacceptresponse.php"
+                    oOut.LoadXml("<AcRespRet><Ret>false</Ret><Errs /></AcRespRet>")
+                    AcceptResponse(FormField(abBody, "resp"), oOut)
+                Case "ctpurgefiles.php"
+                    oOut.LoadXml("<PurgeRet><Ret>false</Ret><Errs /></PurgeRet>")
+                    PurgeFiles(FormField(abBody, "purge"), oOut)
+                Case "ctinstall.php"
+                    oOut.LoadXml("<RetStruct><Ret>false</Ret><Errs /></RetStruct>")
+                    Install(abBody, oOut)
+                Case "ctacceptfile.php"
+                    oOut.LoadXml("<AccFile><Ret>false</Ret><FileName /><Errs /></AccFile>")
+                    AcceptFile(abBody, oOut)
+                Case "ctlistfiles.php"
+                    oOut.LoadXml("<ListFiles><Files /><Dirs /><Errs /></ListFiles>")
+                    ListFiles(FormField(abBody, "lfiles"), oOut)
+                Case "ctgetfile.php"
+                    oOut.LoadXml("<GetFile><Errs /></GetFile>")
+                    Return GetFile(FormField(abBody, "gfile"))
+                Case Else
+                    Return Nothing
             End Select
         Catch ex As Exception
             oOut.DocumentElement("Errs").InnerText = ex.Message
@@ -226,19 +228,23 @@ Public Class PeerSite
     End Function
 
     Private Function FormField(ByVal abBody() As Byte, ByVal sName As String) As XmlDocument
-        Dim oDoc As New XmlDocument
-        oDoc.XmlResolver = Nothing
-        oDoc.LoadXml(HttpUtility.ParseQueryString(Encoding.UTF8.GetString(abBody))(sName))
-        Return oDoc
+        Return ParseXml(HttpUtility.ParseQueryString(Encoding.UTF8.GetString(abBody))(sName))
     End Function
 
     ''' <summary>
     ''' The XML header in the first 255 bytes of a posted file, padded with spaces.
     ''' </summary>
     Private Function FileHeader(ByVal abBody() As Byte) As XmlDocument
+        Return ParseXml(Encoding.GetEncoding(28591).GetString(abBody, 0, Math.Min(FILEHDRLENGTH, abBody.Length)).Trim)
+    End Function
+
+    ''' <summary>
+    ''' A caller's XML, read without fetching external DTDs or entities.
+    ''' </summary>
+    Private Function ParseXml(ByVal sXml As String) As XmlDocument
         Dim oDoc As New XmlDocument
         oDoc.XmlResolver = Nothing
-        oDoc.LoadXml(Encoding.GetEncoding(28591).GetString(abBody, 0, Math.Min(FILEHDRLENGTH, abBody.Length)).Trim)
+        oDoc.LoadXml(sXml)
         Return oDoc
     End Function
 
