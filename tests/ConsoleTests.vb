@@ -117,4 +117,29 @@ Public Class ConsoleTests
         oGui.Dispose()
     End Sub
 
+    <Fact>
+    Public Sub TheFileMenuStartsTheServiceAndThenStopsIt()
+        TestHome.SetValue("SYSTEM\CurrentControlSet\Services\CT Messaging Peer For PHP", "ImagePath", TestHome.BinDir & "CTMsgWorker.exe")
+        TestHome.ConfigurePeer()
+        Dim sReqID As String = ServiceTests.NewRequestID(1)
+        ServiceTests.PutRequest("Tok1", sReqID, "Inst1")
+        Dim oGui As MsgWorkerGUI = OpenConsole("WEB1")
+        Dim fStartOffered As Func(Of Boolean) = _
+         Function()
+             oGui.FileToolStripMenuItem.PerformClick()
+             Return oGui.StartServiceToolStripMenuItem.Enabled And Not oGui.StopServiceToolStripMenuItem.Enabled
+         End Function
+        Using oDriver As New FormDriver({})
+            Assert.True(fStartOffered())
+            oGui.StartServiceToolStripMenuItem.PerformClick()
+            Assert.True(TestHome.WaitFor(Function() File.Exists(TestHome.PeerDir & "responses/" & sReqID & ".xml")))
+            Assert.False(fStartOffered())
+            Assert.True(oGui.StopServiceToolStripMenuItem.Enabled)
+            oGui.StopServiceToolStripMenuItem.PerformClick()
+            Assert.True(TestHome.WaitFor(fStartOffered))
+            Assert.Empty(oDriver.Messages)
+        End Using
+        oGui.Dispose()
+    End Sub
+
 End Class

@@ -5,11 +5,11 @@ Imports CTMsgWorker
 ''' </summary>
 Public Class ServiceTests
 
-    Private Shared Function NewRequestID(ByVal iCount As Integer) As String
+    Friend Shared Function NewRequestID(ByVal iCount As Integer) As String
         Return CLng((Date.UtcNow - New Date(1970, 1, 1)).TotalMilliseconds) & "_" & iCount & "_30"
     End Function
 
-    Private Shared Sub PutRequest(ByVal sToken As String, ByVal sReqID As String, ByVal sInst As String)
+    Friend Shared Sub PutRequest(ByVal sToken As String, ByVal sReqID As String, ByVal sInst As String)
         File.WriteAllText(TestHome.PeerDir & "requests/" & sToken & ".xml", "<Req><ReqID>" & sReqID & "</ReqID><Inst>" & sInst & _
          "</Inst><App>System.String</App><Rtn>Concat</Rtn><InArgs><InArg>ab</InArg><InArg>cd</InArg></InArgs></Req>")
     End Sub

@@ -38,7 +38,7 @@ Friend Class TestHome
         ConfigurePeer()
     End Sub
 
-    Private Shared Sub SetValue(ByVal sKey As String, ByVal sName As String, ByVal sValue As String)
+    Friend Shared Sub SetValue(ByVal sKey As String, ByVal sName As String, ByVal sValue As String)
         Dim oKey As RegistryKey = Registry.LocalMachine.CreateSubKey(sKey)
         Dim oOld As Object = oKey.GetValue(sName)
         oKey.SetValue(sName, sValue)
