@@ -50,8 +50,8 @@ case "$1" in
     mono-service -l:"$SERVICE.lock" -d:"$HOME_DIR/bin" "$SERVICE"
     echo "Service started; home $HOME_DIR, peer files in $PEER, requests go into $PEER/requests" ;;
   stop)
-    kill "$(cat "$SERVICE.lock")" 2>/dev/null || true
-    kill "$(cat "$RUN/peer.pid")" 2>/dev/null || true ;;
+    kill "$(cat "$SERVICE.lock" 2>/dev/null)" 2>/dev/null || true
+    kill "$(cat "$RUN/peer.pid" 2>/dev/null)" 2>/dev/null || true ;;
   console)
     layout
     peer
