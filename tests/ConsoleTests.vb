@@ -142,4 +142,69 @@ Public Class ConsoleTests
         oGui.Dispose()
     End Sub
 
+    <Fact>
+    Public Sub SetServiceAccountChecksTheFieldsAndAddsTheUserToTheGroupsInTurn()
+        Dim oGui As MsgWorkerGUI = OpenConsole("WEB1")
+        Dim sOutput As String = String.Empty
+        Dim fSetUser As Func(Of String, String, Action) = _
+         Function(sUser, sPassword2) _
+          Sub()
+              Dim oSetRunAs As MainSetRunAs = Application.OpenForms.OfType(Of MainSetRunAs).Single
+              oSetRunAs.rbNewLocalUser.Checked = True
+              oSetRunAs.txtUser.Text = sUser
+              oSetRunAs.txtPassword.Text = "pw1"
+              oSetRunAs.txtPassword2.Text = sPassword2
+              oSetRunAs.btnSetUser.PerformClick()
+              sOutput = oSetRunAs.txtOutput.Text
+          End Sub
+        Dim Yes As DialogResult = DialogResult.Yes, OK As DialogResult = DialogResult.OK
+        Using oDriver As New FormDriver({Yes, OK, Yes, OK, Yes, OK}, fSetUser("", "pw1"), fSetUser("svcuser", "pw2"), fSetUser("svcuser", "pw1"), _
+         Sub() Application.OpenForms.OfType(Of MainSetRunAs).Single.Close())
+            oGui.SetServiceAccountToolStripMenuItem.PerformClick()
+            Dim sConfirm As String = "This operation will set the Messaging Peer service identity.  Proceed?"
+            Assert.Equal({sConfirm, "Please provide a user name", sConfirm, "The two entered passwords do not match.  Please try again.", sConfirm}, _
+             oDriver.Messages.Take(5).ToArray)
+            Assert.StartsWith("Granting the Logon As Service right to user svcuser; Obtaining policy handle on local machine; ", oDriver.Messages(5))
+        End Using
+        Assert.Equal("Creating local user svcuser" & vbCrLf & _
+         "Adding user svcuser to the CTSIPC_CliUsers group" & vbCrLf & _
+         "Adding user svcuser to the CTSIPC_Actors group" & vbCrLf & _
+         "Adding user svcuser to the local admins group" & vbCrLf & _
+         "Granting the Logon As Service right to user svcuser" & vbCrLf & _
+         "Processing complete.  Please review the output above for any errors.", sOutput)
+        oGui.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub TheHelpLinksAndAboutsLinkOpenTheBrowserAtTheirAddresses()
+        Dim sBrowserDir As String = TestHome.Dir & "browser/"
+        Directory.CreateDirectory(sBrowserDir)
+        File.WriteAllText(sBrowserDir & "iexplore", "#!/bin/sh" & vbLf & "echo ""$*"" >> " & sBrowserDir & "opened" & vbLf)
+        Process.Start("chmod", "+x " & sBrowserDir & "iexplore").WaitForExit()
+        Dim sPath As String = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", sBrowserDir & ":" & sPath)
+        Dim oGui As MsgWorkerGUI = OpenConsole("WEB1")
+        Try
+            Using oDriver As New FormDriver({}, _
+             Sub()
+                 Dim oAbout As About = Application.OpenForms.OfType(Of About).Single
+                 GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance) _
+                  .Invoke(oAbout.lblURL, {New LinkLabelLinkClickedEventArgs(oAbout.lblURL.Links(0))})
+                 oAbout.btnOK.PerformClick()
+             End Sub)
+                oGui.OnlineManualToolStripMenuItem.PerformClick()
+                oGui.WebsiteDocsToolStripMenuItem.PerformClick()
+                oGui.DiscussionForumToolStripMenuItem.PerformClick()
+                oGui.AboutToolStripMenuItem.PerformClick()
+                Assert.Empty(oDriver.Messages)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("PATH", sPath)
+        End Try
+        Assert.True(TestHome.WaitFor(Function() File.Exists(sBrowserDir & "opened") AndAlso File.ReadAllLines(sBrowserDir & "opened").Length = 4))
+        Assert.Equal({"-new http://forums.vendor.example", "-new http://www.obvezo.com", "-new http://www.vendor.example/All-Docs_ep_66.html", _
+         "-new http://www.vendor.example/downloads/MsgPeerForPHPUsrGuide.pdf"}, File.ReadAllLines(sBrowserDir & "opened").OrderBy(Function(s) s))
+        oGui.Dispose()
+    End Sub
+
 End Class

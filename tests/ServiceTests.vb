@@ -47,6 +47,35 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub FilesPastTheirRetentionArePurgedHereAndOnThePeer()
+        TestHome.WriteConfig(TestHome.Web("WEB1"))
+        TestHome.ConfigurePeer()
+        Dim sOld As String = NewRequestID(4) & ".xml"
+        Dim sNew As String = NewRequestID(5) & ".xml"
+        Dim asOld() As String = {TestHome.Dir & "WEB1/reqarch/" & sOld, TestHome.PeerDir & "responses/" & sOld}
+        Dim asNew() As String = {TestHome.Dir & "WEB1/reqarch/" & sNew, TestHome.PeerDir & "responses/" & sNew}
+        Directory.CreateDirectory(TestHome.Dir & "WEB1/reqarch")
+        Directory.CreateDirectory(TestHome.Dir & "WEB1/log/20200101")
+        Directory.CreateDirectory(TestHome.Dir & "WEB1/log/" & Date.UtcNow.ToString("yyyyMMdd"))
+        For Each sFile As String In asOld.Concat(asNew)
+            File.WriteAllText(sFile, "<Req />")
+        Next
+        For Each sFile As String In asOld
+            File.SetLastWriteTimeUtc(sFile, Date.UtcNow.AddDays(-10))
+        Next
+        Dim oWorker As New MsgWorker
+        oWorker.StartProcessing()
+        Try
+            Assert.True(TestHome.WaitFor(Function() Not asOld.Any(AddressOf File.Exists) _
+             And Not Directory.Exists(TestHome.Dir & "WEB1/log/20200101")))
+            Assert.All(asNew, Sub(sFile) Assert.True(File.Exists(sFile), sFile))
+            Assert.True(Directory.Exists(TestHome.Dir & "WEB1/log/" & Date.UtcNow.ToString("yyyyMMdd")))
+        Finally
+            oWorker.StopProcessing()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub WithNoWebSitesTheServiceLogsItAndAsksToStop()
         TestHome.WriteConfig()
         Dim oWorker As New MsgWorker
