@@ -56,7 +56,8 @@ Public Class ServiceTests
         Dim asNew() As String = {TestHome.Dir & "WEB1/reqarch/" & sNew, TestHome.PeerDir & "responses/" & sNew}
         Directory.CreateDirectory(TestHome.Dir & "WEB1/reqarch")
         Directory.CreateDirectory(TestHome.Dir & "WEB1/log/20200101")
-        Directory.CreateDirectory(TestHome.Dir & "WEB1/log/" & Date.UtcNow.ToString("yyyyMMdd"))
+        Dim sTodaysLog As String = TestHome.Dir & "WEB1/log/" & Date.UtcNow.ToString("yyyyMMdd")
+        Directory.CreateDirectory(sTodaysLog)
         For Each sFile As String In asOld.Concat(asNew)
             File.WriteAllText(sFile, "<Req />")
         Next
@@ -69,7 +70,7 @@ Public Class ServiceTests
             Assert.True(TestHome.WaitFor(Function() Not asOld.Any(AddressOf File.Exists) _
              And Not Directory.Exists(TestHome.Dir & "WEB1/log/20200101")))
             Assert.All(asNew, Sub(sFile) Assert.True(File.Exists(sFile), sFile))
-            Assert.True(Directory.Exists(TestHome.Dir & "WEB1/log/" & Date.UtcNow.ToString("yyyyMMdd")))
+            Assert.True(Directory.Exists(sTodaysLog))
         Finally
             oWorker.StopProcessing()
         End Try
