@@ -48,13 +48,15 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub FilesPastTheirRetentionArePurgedHereAndOnThePeer()
-        TestHome.WriteConfig(TestHome.Web("WEB1"))
+        ' WEB2 has no retention elements, so it keeps its files and the peer's for 5 days too.
+        TestHome.WriteConfig(TestHome.Web("WEB1"), TestHome.Web("WEB2").Replace("<PeerFileRetentionDays>5</PeerFileRetentionDays><LocalFileRetentionDays>5</LocalFileRetentionDays>", ""))
         TestHome.ConfigurePeer()
         Dim sOld As String = NewRequestID(4) & ".xml"
         Dim sNew As String = NewRequestID(5) & ".xml"
-        Dim asOld() As String = {TestHome.Dir & "WEB1/reqarch/" & sOld, TestHome.PeerDir & "responses/" & sOld}
-        Dim asNew() As String = {TestHome.Dir & "WEB1/reqarch/" & sNew, TestHome.PeerDir & "responses/" & sNew}
+        Dim asOld() As String = {TestHome.Dir & "WEB1/reqarch/" & sOld, TestHome.Dir & "WEB2/reqarch/" & sOld, TestHome.PeerDir & "responses/" & sOld}
+        Dim asNew() As String = {TestHome.Dir & "WEB1/reqarch/" & sNew, TestHome.Dir & "WEB2/reqarch/" & sNew, TestHome.PeerDir & "responses/" & sNew}
         Directory.CreateDirectory(TestHome.Dir & "WEB1/reqarch")
+        Directory.CreateDirectory(TestHome.Dir & "WEB2/reqarch")
         Directory.CreateDirectory(TestHome.Dir & "WEB1/log/20200101")
         Dim sTodaysLog As String = TestHome.Dir & "WEB1/log/" & Date.UtcNow.ToString("yyyyMMdd")
         Directory.CreateDirectory(sTodaysLog)
@@ -128,6 +130,39 @@ Public Class ServiceTests
         Assert.True(Common.ProcessReqAckAcks(oReply, sDir & "reqack/", sErr))
         Assert.Equal("Problem processing ../DEF; Invalid acknowledgement ID", sErr)
         Assert.Equal({"DEF"}, Common.CollectFileNamesNoExt(sDir & "reqack/", sErr).Cast(Of String))
+
+        ' On a host east of UTC a fresh request is still fresh.
+        Dim sEast As String = NewRequestID(6)
+        oReply.LoadXml("<ReqRet><AckAcks /><NewRequests><NewReq><FName>GHI.xml</FName><Content>&lt;Req&gt;&lt;ReqID&gt;" & sEast & _
+         "&lt;/ReqID&gt;&lt;/Req&gt;</Content></NewReq></NewRequests><Errs /></ReqRet>")
+        TestHome.InTimeZone("Asia/Tokyo", Sub() Common.WriteNewRequests(oReply, sDir & "req/", sDir & "reqack/", sDir & "reqtimeout/", sDir & "reqdup/", sErr))
+        Assert.True(File.Exists(sDir & "req/" & sEast & ".xml"))
+    End Sub
+
+    <Fact>
+    Public Sub RequestsAndResponsesStoredAtOnceForANewWebAreAllKept()
+        Dim oErrors As New Concurrent.ConcurrentBag(Of Exception)
+        For iRound As Integer = 1 To 1000
+            Dim sWeb As String = "RACE" & iRound
+            Dim oStart As New Threading.Barrier(4)
+            Dim aoThreads As List(Of Threading.Thread) = Enumerable.Range(0, 4).Select(Function(i) New Threading.Thread( _
+             Sub()
+                 Dim oRequest As New Common.InProgRequestStruct
+                 oRequest.RequestID = "R" & i
+                 oStart.SignalAndWait()
+                 Try
+                     InProgRequestsAccessor.Instance.SetInProgressRequest(sWeb, oRequest)
+                     InProgResponsesAccessor.Instance.AddInProgressResponse(sWeb, oRequest.RequestID)
+                 Catch ex As Exception
+                     oErrors.Add(ex)
+                 End Try
+             End Sub)).ToList
+            aoThreads.ForEach(Sub(oThread) oThread.Start())
+            aoThreads.ForEach(Sub(oThread) oThread.Join())
+            Assert.Empty(oErrors)
+            Assert.Equal(4, InProgRequestsAccessor.Instance.GetInProgressRequestsForWeb(sWeb).Count)
+            Assert.Equal(4, InProgResponsesAccessor.Instance.GetInProgressResponsesForWeb(sWeb).Count)
+        Next
     End Sub
 
 End Class

@@ -72,6 +72,21 @@ Friend Class TestHome
     End Function
 
     ''' <summary>
+    ''' Runs an action with the machine's time zone set to sZone, then sets the old one back.
+    ''' </summary>
+    Friend Shared Sub InTimeZone(ByVal sZone As String, ByVal oAction As Action)
+        Dim sOld As String = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", sZone)
+        TimeZoneInfo.ClearCachedData()
+        Try
+            oAction()
+        Finally
+            Environment.SetEnvironmentVariable("TZ", sOld)
+            TimeZoneInfo.ClearCachedData()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Waits up to 20 seconds for a condition.
     ''' </summary>
     Friend Shared Function WaitFor(ByVal fCondition As Func(Of Boolean)) As Boolean

@@ -587,11 +587,11 @@ Friend Class Common
 
                     sRequestTime = parts(0)
                     sRequestTimeOut = parts(2)
-                    dbtUnivTime = New Date(1970, 1, 1, 0, 0, 0)
+                    dbtUnivTime = New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
                     dbtUnivTime = dbtUnivTime.ToUniversalTime()
 
                     'Convert request time to double
-                    If sRequestTime > 3 Then
+                    If sRequestTime.Length > 3 Then
                         sRequestTime = sRequestTime.Substring(0, sRequestTime.Length - 3)
                     End If
 

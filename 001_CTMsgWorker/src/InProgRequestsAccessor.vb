@@ -13,9 +13,11 @@ Friend Class InProgRequestsAccessor
     ''' </summary>
     Friend Shared ReadOnly Property Instance() As InProgRequestsAccessor
         Get
-            If moInstance Is Nothing Then
-                moInstance = New InProgRequestsAccessor
-            End If
+            SyncLock GetType(InProgRequestsAccessor)
+                If moInstance Is Nothing Then
+                    moInstance = New InProgRequestsAccessor
+                End If
+            End SyncLock
             Return moInstance
         End Get
     End Property
@@ -74,21 +76,19 @@ Friend Class InProgRequestsAccessor
             If sWebName Is Nothing Then
                 sWebName = String.Empty
             End If
-            If moInProgRequestsAllWebs(sWebName) Is Nothing Then
-                htInProgRequestsForWeb = New Hashtable
-                htInProgRequestsForWeb.Add(oVal.RequestID, oVal)
-                SyncLock Me
+            SyncLock Me
+                If moInProgRequestsAllWebs(sWebName) Is Nothing Then
+                    htInProgRequestsForWeb = New Hashtable
+                    htInProgRequestsForWeb.Add(oVal.RequestID, oVal)
                     moInProgRequestsAllWebs.Add(sWebName, htInProgRequestsForWeb)
-                End SyncLock
-            Else
-                SyncLock Me
+                Else
                     htInProgRequestsForWeb = CType(moInProgRequestsAllWebs(sWebName), Hashtable)
                     If Not htInProgRequestsForWeb.ContainsKey(oVal.RequestID) Then
                         htInProgRequestsForWeb.Add(oVal.RequestID, oVal)
                         moInProgRequestsAllWebs(sWebName) = htInProgRequestsForWeb
                     End If
-                End SyncLock
-            End If
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub

@@ -8,9 +8,11 @@ Friend Class InProgResponsesAccessor
 
     Friend Shared ReadOnly Property Instance() As InProgResponsesAccessor
         Get
-            If moInstance Is Nothing Then
-                moInstance = New InProgResponsesAccessor
-            End If
+            SyncLock GetType(InProgResponsesAccessor)
+                If moInstance Is Nothing Then
+                    moInstance = New InProgResponsesAccessor
+                End If
+            End SyncLock
             Return moInstance
         End Get
     End Property
@@ -47,9 +49,11 @@ Friend Class InProgResponsesAccessor
         If sWebName IsNot Nothing Then
             If moInProgResponses(sWebName) IsNot Nothing Then
                 aInProgResponsesForWeb = CType(moInProgResponses(sWebName), ArrayList)
-                If aInProgResponsesForWeb.Contains(sReqID) Then
-                    bExists = True
-                End If
+                SyncLock Me
+                    If aInProgResponsesForWeb.Contains(sReqID) Then
+                        bExists = True
+                    End If
+                End SyncLock
             End If
         End If
 
@@ -67,21 +71,19 @@ Friend Class InProgResponsesAccessor
         If sVal Is Nothing Then
             sVal = String.Empty
         End If
-        If moInProgResponses(sWebName) Is Nothing Then
-            aInProgResponsesForWeb = New ArrayList
-            aInProgResponsesForWeb.Add(sVal)
-            SyncLock Me
+        SyncLock Me
+            If moInProgResponses(sWebName) Is Nothing Then
+                aInProgResponsesForWeb = New ArrayList
+                aInProgResponsesForWeb.Add(sVal)
                 moInProgResponses.Add(sWebName, aInProgResponsesForWeb)
-            End SyncLock
-        Else
-            SyncLock Me
+            Else
                 aInProgResponsesForWeb = CType(moInProgResponses(sWebName), ArrayList)
                 If Not aInProgResponsesForWeb.Contains(sVal) Then
                     aInProgResponsesForWeb.Add(sVal)
                     moInProgResponses(sWebName) = aInProgResponsesForWeb
                 End If
-            End SyncLock
-        End If
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>

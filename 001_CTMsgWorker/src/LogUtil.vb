@@ -40,9 +40,11 @@ Public Class LogUtil
 
     Public Shared ReadOnly Property Instance() As LogUtil
         Get
-            If moInstance Is Nothing Then
-                moInstance = New LogUtil
-            End If
+            SyncLock GetType(LogUtil)
+                If moInstance Is Nothing Then
+                    moInstance = New LogUtil
+                End If
+            End SyncLock
             Return moInstance
         End Get
     End Property

@@ -220,10 +220,11 @@ Public Class MsgWorker
                 ' Each child element of the first WebSites element that has children becomes a
                 ' site, and the element's name becomes the site's name.
                 If oConfigNode.NodeType = XmlNodeType.Element AndAlso oConfigNode.HasChildNodes Then
-                    ' Retention days are not defaulted here. A site without a
-                    ' PeerFileRetentionDays or LocalFileRetentionDays element keeps 0 in that
-                    ' field. The 5-day fallback below applies only when the element is present.
+                    ' A site without a PeerFileRetentionDays or LocalFileRetentionDays element
+                    ' keeps 5 days, the same fallback as for a value below 1.
                     oWebSiteConfig = New CTMsgWorker.MsgWorker.WebSiteConfig
+                    oWebSiteConfig.PeerFileRetentionDays = 5
+                    oWebSiteConfig.LocalFileRetentionDays = 5
                     oWebSiteConfig.Name = oConfigNode.Name
                     oWebSiteConfig.BaseURL = String.Empty
                     oWebSiteConfig.RetrieveRequestsTimeout = miDefaultReqPullTimeout
@@ -530,120 +531,120 @@ Public Class MsgWorker
                 End If
 
                 sMsg = "Posting acknowledgements and retrieving new requests"
-                Dim oWebClientWorker As New WebClientWorker
-                sRetVal = String.Empty
-                sErr = String.Empty
-                bResult = False
+                Using oWebClientWorker As New WebClientWorker
+                    sRetVal = String.Empty
+                    sErr = String.Empty
+                    bResult = False
 
-                If Not oWebClientWorker.DoPost(sWebPage, oWebConfigStruct.RetrieveRequestsTimeout, _
-                            "acks=" & HttpUtility.UrlEncode(oAcksDoc.InnerXml), sRetVal, _
-                            bResult, sErr) Then
+                    If Not oWebClientWorker.DoPost(sWebPage, oWebConfigStruct.RetrieveRequestsTimeout, _
+                                "acks=" & HttpUtility.UrlEncode(oAcksDoc.InnerXml), sRetVal, _
+                                bResult, sErr) Then
 
-                    ' Failures that DoPost reports with bResult True are counted as consecutive
-                    ' network errors. The first two are each logged. The third is logged with a
-                    ' note that logging is being reduced. After that, at most one entry is logged
-                    ' every 900 seconds. Any other failure, and any successful round trip, resets
-                    ' the count.
-                    If bResult Then
-                        iNetworkTimeoutCount += 1
-                        If iNetworkTimeoutCount >= 3 Then
-                            If iNetworkTimeoutCount = 3 Then
-                                moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                    "ReadRequests(): " & sMsg & "; " & sErr & "; several consecutive network errors, so reducing logging frequency")
-
-                                dLastNetworkLogTime = Now.ToUniversalTime
-                            Else
-                                If DateDiff(DateInterval.Second, dLastNetworkLogTime, Now.ToUniversalTime) > miIncreasedNetworkLogIntervalSecs Then
+                        ' Failures that DoPost reports with bResult True are counted as consecutive
+                        ' network errors. The first two are each logged. The third is logged with a
+                        ' note that logging is being reduced. After that, at most one entry is logged
+                        ' every 900 seconds. Any other failure, and any successful round trip, resets
+                        ' the count.
+                        If bResult Then
+                            iNetworkTimeoutCount += 1
+                            If iNetworkTimeoutCount >= 3 Then
+                                If iNetworkTimeoutCount = 3 Then
                                     moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                        "ReadRequests(): " & sMsg & "; " & sErr)
+                                        "ReadRequests(): " & sMsg & "; " & sErr & "; several consecutive network errors, so reducing logging frequency")
 
                                     dLastNetworkLogTime = Now.ToUniversalTime
+                                Else
+                                    If DateDiff(DateInterval.Second, dLastNetworkLogTime, Now.ToUniversalTime) > miIncreasedNetworkLogIntervalSecs Then
+                                        moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
+                                            "ReadRequests(): " & sMsg & "; " & sErr)
+
+                                        dLastNetworkLogTime = Now.ToUniversalTime
+                                    End If
                                 End If
+                            Else
+                                moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
+                                    "ReadRequests(): " & sMsg & "; " & sErr)
+
                             End If
                         Else
+                            iNetworkTimeoutCount = 0
                             moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
                                 "ReadRequests(): " & sMsg & "; " & sErr)
 
                         End If
                     Else
+                        'got through on the network
                         iNetworkTimeoutCount = 0
-                        moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                            "ReadRequests(): " & sMsg & "; " & sErr)
 
-                    End If
-                Else
-                    'got through on the network
-                    iNetworkTimeoutCount = 0
-
-                    If sRetVal.Length > 0 Then
-                        oReqRetDoc = New XmlDocument
-                        ' Clearing the resolver stops the peer's reply from making the parser
-                        ' fetch external DTDs or entities.
-                        oReqRetDoc.XmlResolver = Nothing
-                        oReqRetDoc.LoadXml(sRetVal.Trim)
-                        sErr = String.Empty
-                        sMsg = "Logging any errors"
-                        sReqRetErrs = String.Empty
-                        ' If the reply has no //ReqRet/Errs node, this line throws. The outer
-                        ' Catch logs it, and the acks and requests in that reply are then not
-                        ' processed.
-                        sReqRetErrs = oReqRetDoc.SelectSingleNode("//ReqRet/Errs").InnerText
-                        ' Errors reported by the peer are throttled the same way as network
-                        ' errors, except that after the third consecutive error the interval is 20
-                        ' seconds. An empty Errs element resets the count.
-                        If sReqRetErrs.Length > 0 Then
-                            iNonNetworkTimeoutCount += 1
-                            If iNonNetworkTimeoutCount >= 3 Then
-                                If iNonNetworkTimeoutCount = 3 Then
-                                    moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                        "ReadRequests(): Error returned when querying for new requests: " & sReqRetErrs & "; several consecutive errors, so reducing logging frequency")
-
-                                    dLastServerProblemLogTime = Now.ToUniversalTime
-                                Else
-                                    If DateDiff(DateInterval.Second, dLastServerProblemLogTime, Now.ToUniversalTime) > miIncreasedPeerIssueLogIntervalSecs Then
+                        If sRetVal.Length > 0 Then
+                            oReqRetDoc = New XmlDocument
+                            ' Clearing the resolver stops the peer's reply from making the parser
+                            ' fetch external DTDs or entities.
+                            oReqRetDoc.XmlResolver = Nothing
+                            oReqRetDoc.LoadXml(sRetVal.Trim)
+                            sErr = String.Empty
+                            sMsg = "Logging any errors"
+                            sReqRetErrs = String.Empty
+                            ' If the reply has no //ReqRet/Errs node, this line throws. The outer
+                            ' Catch logs it, and the acks and requests in that reply are then not
+                            ' processed.
+                            sReqRetErrs = oReqRetDoc.SelectSingleNode("//ReqRet/Errs").InnerText
+                            ' Errors reported by the peer are throttled the same way as network
+                            ' errors, except that after the third consecutive error the interval is 20
+                            ' seconds. An empty Errs element resets the count.
+                            If sReqRetErrs.Length > 0 Then
+                                iNonNetworkTimeoutCount += 1
+                                If iNonNetworkTimeoutCount >= 3 Then
+                                    If iNonNetworkTimeoutCount = 3 Then
                                         moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                            "ReadRequests(): Error returned when querying for new requests: " & sReqRetErrs)
+                                            "ReadRequests(): Error returned when querying for new requests: " & sReqRetErrs & "; several consecutive errors, so reducing logging frequency")
 
                                         dLastServerProblemLogTime = Now.ToUniversalTime
+                                    Else
+                                        If DateDiff(DateInterval.Second, dLastServerProblemLogTime, Now.ToUniversalTime) > miIncreasedPeerIssueLogIntervalSecs Then
+                                            moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
+                                                "ReadRequests(): Error returned when querying for new requests: " & sReqRetErrs)
+
+                                            dLastServerProblemLogTime = Now.ToUniversalTime
+                                        End If
                                     End If
+                                Else
+                                    moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
+                                        "ReadRequests(): Error returned when querying for new requests: " & sReqRetErrs)
+
                                 End If
+
+
                             Else
+                                iNonNetworkTimeoutCount = 0
+                            End If
+
+                            sMsg = "Processing returned AckAcks"
+                            If Not Common.ProcessReqAckAcks(oReqRetDoc, sAckAckDir, sErr) Then
                                 moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                    "ReadRequests(): Error returned when querying for new requests: " & sReqRetErrs)
+                                    "ReadRequests(): " & sMsg & "; " & sErr)
+
+                            ElseIf sErr.Length > 0 Then
+                                moLogUtil.LogOutput(Constants.LogLevel.Warnings, oWebConfigStruct.Name, _
+                                    "ReadRequests(): " & sMsg & "; " & sErr)
 
                             End If
 
+                            sMsg = "Writing returned requests as files"
+                            sErr = String.Empty
+                            Common.WriteNewRequests(oReqRetDoc, sPreReqDir, sAckAckDir, sTimeoutDir, _
+                                sDupDir, sErr)
 
-                        Else
-                            iNonNetworkTimeoutCount = 0
-                        End If
+                            If sErr.Length > 0 Then
+                                'log so you don't lose sight of errors
+                                moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
+                                    "ReadRequests(): " & sMsg & "; " & sErr)
 
-                        sMsg = "Processing returned AckAcks"
-                        If Not Common.ProcessReqAckAcks(oReqRetDoc, sAckAckDir, sErr) Then
-                            moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                "ReadRequests(): " & sMsg & "; " & sErr)
-
-                        ElseIf sErr.Length > 0 Then
-                            moLogUtil.LogOutput(Constants.LogLevel.Warnings, oWebConfigStruct.Name, _
-                                "ReadRequests(): " & sMsg & "; " & sErr)
-
-                        End If
-
-                        sMsg = "Writing returned requests as files"
-                        sErr = String.Empty
-                        Common.WriteNewRequests(oReqRetDoc, sPreReqDir, sAckAckDir, sTimeoutDir, _
-                            sDupDir, sErr)
-
-                        If sErr.Length > 0 Then
-                            'log so you don't lose sight of errors
-                            moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
-                                "ReadRequests(): " & sMsg & "; " & sErr)
-
+                            End If
                         End If
                     End If
-                End If
 
-                oWebClientWorker.Dispose()
+                End Using
 
             Catch exc As Exception
                 moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebConfigStruct.Name, _
@@ -1129,11 +1130,11 @@ Public Class MsgWorker
 
                     bRetrySession = True
 
-                    ' Any other failure retries once on the same session. A first output argument
+                    ' Any other failure retries once on the same session. A first output value
                     ' equal to "12001" skips that retry and goes to obtaining a new session
                     ' instead.
-                    If oOutputArgsColl.Count > 0 _
-                        AndAlso oOutputArgsColl(0) = CStr(12001) Then
+                    If oOutputArgValuesAL.Count > 0 _
+                        AndAlso oOutputArgValuesAL(0) = CStr(12001) Then
                         bNewSessionReqd = True
                         bRetrySession = False
                     End If
@@ -1420,6 +1421,7 @@ Public Class MsgWorker
             oWebClientWorker.Dispose()
 
         Catch exc As Exception
+            If oWebClientWorker IsNot Nothing Then oWebClientWorker.Dispose()
             moLogUtil.LogOutput(Constants.LogLevel.Errors, sWebName, "PostRequestResponse(): request " & sRequestID & _
                            ", " & sLogMsg & "; " & exc.Message)
             Try
@@ -1472,7 +1474,7 @@ Public Class MsgWorker
                 oWebClientWorker = New WebClientWorker
                 sRetVal = String.Empty
                 sError = String.Empty
-                If Not oWebClientWorker.DoPost(sPostURL, 7200, _
+                If Not oWebClientWorker.DoPost(sPostURL, 7200 * 1000, _
                                 "purge=" & HttpUtility.UrlEncode(oOutDoc.InnerXml), _
                                 sRetVal, _
                                 bResult, _
@@ -1496,6 +1498,7 @@ Public Class MsgWorker
                 End If
                 oWebClientWorker.Dispose()
             Catch exc As Exception
+                If oWebClientWorker IsNot Nothing Then oWebClientWorker.Dispose()
                 moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebSiteConfig.Name, _
                         "PurgePeerFiles(): " & sMsg & "; " & exc.Message)
             End Try
