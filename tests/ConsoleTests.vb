@@ -88,6 +88,8 @@ Public Class ConsoleTests
     Public Sub DeleteWebRemovesItAndLaterEditsGoToTheWebShown()
         Dim oGui As MsgWorkerGUI = OpenConsole("AAA", "BBB", "CCC")
         oGui.cbWeb.SelectedIndex = 1
+        ' A web whose fields are below their minimums can still be deleted.
+        oGui.nmReqPullTimeout.Value = 10
         Using oDriver As New FormDriver({DialogResult.Yes, DialogResult.Yes})
             oGui.btnDeleteWeb.PerformClick()
             Assert.Equal("AAA", oGui.cbWeb.Text)

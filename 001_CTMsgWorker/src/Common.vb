@@ -54,6 +54,7 @@ Friend Class Common
                 ' ToString throws and the error lands in sErrors.
                 sPHPHome = myRegistryKey.GetValue("CTMPPHP_HOME").ToString
                 GetCTMPHome = sPHPHome
+                myRegistryKey.Close()
             End If
         Catch ex As Exception
             sErrors = sOp & ex.Message

@@ -228,10 +228,10 @@ Public Class MainSetRunAs
                 ' 1) get the dir structure where we located the cscript code
 
                 UserFlag = "Getting the service directory"
-                ' Errors from this call aren't checked; a blank home gives a path relative to the
-                ' current directory.
+                ' A blank home stops here with the lookup's error.
                 Dim CTMPHome As String = GetCTMPHome(ErrMsg)
                 CTMPHome = CTMPHome.Trim
+                If CTMPHome.Length = 0 Then Throw New Exception(ErrMsg)
                 ' Makes sure a backslash separates home and the script path, e.g. "C:\CTMP"
                 ' becomes "C:\CTMP\bin\SetServiceIdentity.vbs".
                 If CTMPHome.EndsWith("\") = False Then CTMPHome = CTMPHome & "\"
@@ -272,9 +272,10 @@ Public Class MainSetRunAs
                 psi.RedirectStandardOutput = True
 
                 Dim proc As System.Diagnostics.Process = System.Diagnostics.Process.Start(psi)
-                proc.WaitForExit()
-                ' OK proc.ExitCode = 0, probably better just to trap StandardOutput
+                ' The output is read before waiting, so a full pipe cannot block the script.
                 LogEntry = proc.StandardOutput.ReadToEnd()
+                proc.WaitForExit()
+                proc.Dispose()
                 ' The exit code is not checked; the script's output is shown for the user to
                 ' judge.
                 txtOutput.Text = txtOutput.Text & LogEntry & vbCrLf

@@ -135,7 +135,7 @@ Public Class MsgWorkerGUI
         Dim dt1970 As Date
 
         dtRefer = Now.ToUniversalTime
-        dt1970 = New Date(1970, 1, 1, 0, 0, 0).ToUniversalTime()
+        dt1970 = New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToUniversalTime()
         Dim lDiffMS As Double
         ' The result counts whole seconds times 1000, so it always ends in 000. For example, 90
         ' seconds gives 90000.
@@ -159,7 +159,7 @@ Public Class MsgWorkerGUI
 
         oRetVal = oClientUtility.GetRemoteFile("Web1", "/foo/foo&bar.bmp")
         If oRetVal.FileBytes.Length > 0 Then
-            Dim oFS As New FileStream("d:\foo.bmp", FileMode.OpenOrCreate)
+            Dim oFS As New FileStream("d:\foo.bmp", FileMode.Create)
             oFS.Write(oRetVal.FileBytes, 0, oRetVal.FileBytes.Length)
             oFS.Close()
             oFS.Dispose()
@@ -398,7 +398,7 @@ Public Class MsgWorkerGUI
                     Exit For
                 End If
             Next
-            LoadWebSettingsFromXML(CStr(cbWeb.Items(cbWeb.SelectedIndex)))
+            If cbWeb.SelectedIndex > -1 Then LoadWebSettingsFromXML(CStr(cbWeb.Items(cbWeb.SelectedIndex)))
             mbNoOpChangeInProg = False
         End If
 
@@ -605,6 +605,7 @@ Public Class MsgWorkerGUI
         Dim bStreamWriterDisposePending As Boolean
         Dim oSR As StreamReader
         Dim oSW As StreamWriter
+        Dim oWebUtil As WebUtils
 
         If Not bRetVal Then
             MessageBox.Show(sErr)
@@ -622,7 +623,6 @@ Public Class MsgWorkerGUI
         Me.Cursor = Cursors.WaitCursor
         Try
 
-            Dim oWebUtil As WebUtils
             sReadLine = String.Empty
             sErrMsg = String.Empty
             sTargetUrl = String.Empty
@@ -722,9 +722,11 @@ Public Class MsgWorkerGUI
 
             'Make the call to validate the peer config on the remote peer
             sMsg = "Making call to validate remote peer setup"
+            oWebUtil = New WebUtils
             If Not oWebUtil.PushInstallFile("VALIDATION", sTargetUrl, sErrMsg) Then
                 Throw New Exception(sErrMsg)
             End If
+            oWebUtil.Dispose()
 
             MessageBox.Show("Configuration complete - please delete CTInstall.php from the remote machine")
 
@@ -732,11 +734,14 @@ Public Class MsgWorkerGUI
             sErrMsg = ex.Message
             ' A 404 usually means the install script is not at the target URL, so a hint is added
             ' to the message.
-            If sErrMsg.IndexOf("404") > 0 Then
+            If sErrMsg.IndexOf("404") >= 0 Then
                 sErrMsg = sErrMsg & Chr(13) & Chr(10) & "Please ensure that CTInstall.php is present in the target directory on the remote machine." & Chr(13) & Chr(10) & "Also note that URLs may be case-sensitive"
             End If
             MessageBox.Show(sMsg & "; " & sErrMsg)
             Try
+                If Not oWebUtil Is Nothing Then
+                    oWebUtil.Dispose()
+                End If
                 If bStreamReaderOpen = True Then
                     oSR.Close()
                 End If
@@ -1264,8 +1269,6 @@ Public Class MsgWorkerGUI
         Dim bReturnValue As Boolean
         Dim sMsg As String = String.Empty
         Dim iNode As Integer
-
-        If Not ValidateWebForSave() Then Return bReturnValue
 
         Try
 

@@ -43,7 +43,7 @@ Public Class Utils
     Private Declare Unicode Function LsaClose Lib "advapi32.dll" Alias "LsaClose" (ByVal ObjectHandle As IntPtr) As Integer
     Private Declare Auto Function LookupAccountName Lib "advapi32.dll" Alias "LookupAccountName" (<MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpSystemName As String, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpAccountName As String, ByVal Sid As IntPtr, ByRef cbSid As Integer, <MarshalAs(UnmanagedType.VBByRefStr)> ByRef lpReferenceDomainName As String, ByRef cchReferencedDomainName As Integer, ByRef peUse As Integer) As Boolean
     Private Declare Unicode Function LsaAddAccountRights Lib "advapi32.dll" Alias "LsaAddAccountRights" (ByVal PolicyHandle As IntPtr, ByVal AccountSid As IntPtr, ByRef UserRights As LSA_UNICODE_STRING, ByVal CountOfRights As Integer) As Integer
-    Private Declare Ansi Function LsaNtStatusToWinError Lib "advapi32.dll" Alias "LsaNtStatusToWinError" (ByVal NTStatus As IntPtr) As Long
+    Private Declare Ansi Function LsaNtStatusToWinError Lib "advapi32.dll" Alias "LsaNtStatusToWinError" (ByVal NTStatus As IntPtr) As Integer
 
 #End Region
 
@@ -97,8 +97,8 @@ Public Class Utils
             'the SID buffer goes into an IntPtr so allocate the necessary space
             oSid = Marshal.AllocHGlobal(iAcctNmSz)
 
-            'just make sure of the domain name builder capacity
-            sDomainName.EnsureCapacity(iBufferSize)
+            'fill the domain name builder to the size the first call gave, as the buffer passed is its text
+            sDomainName.Append(Chr(0), iBufferSize)
 
             '...and make the actual call
             sOpName = "Making second call to LookupAccountName"
@@ -141,6 +141,7 @@ Public Class Utils
         Dim iOpenRetVal As Integer
         Dim lRetVal As Long
         Dim sOpName As String = String.Empty
+        Dim oSid As IntPtr = IntPtr.Zero
 
         'POLICY_ALL_ACCESS
         iDesiredAccess = &HF0FFF
@@ -171,7 +172,6 @@ Public Class Utils
             If iOpenRetVal < 0 Then Throw New Exception("Error " & LsaNtStatusToWinError(CType(iOpenRetVal, IntPtr)) & " returned")
 
             'now we have an open policy handle and the machine name parameter into useful variables
-            Dim oSid As IntPtr = IntPtr.Zero
 
             'get what we need for the account add function
             sOpName = "Looking up account name SID for designated user"
@@ -219,6 +219,7 @@ Public Class Utils
         End Try
 
         'clean up
+        If oSid <> IntPtr.Zero Then Marshal.FreeHGlobal(oSid)
         If bPolicyOpened Then
 
             Try
@@ -388,6 +389,7 @@ Public Class Utils
                 sWrk = oRegKey.GetValue("CTMPPHP_HOME").ToString
 
                 sRetVal = sWrk
+                oRegKey.Close()
 
             End If
 
@@ -569,6 +571,7 @@ Class WebUtils
             sErrors = sOpName & "; " & oEx.Message
 
             'clean up
+            If Not iGetOut Is Nothing Then iGetOut.Close()
             If Not oPostStream Is Nothing Then
 
                 Try
