@@ -487,7 +487,7 @@ Class WebUtils
                 sOpName = "Reading file " & sFileName
 
                 'various prep work; get a byte array to read into and size of inbound file--define/declare total size of posted bytes
-                iGetOut = New IO.FileStream(sFileName, IO.FileMode.Open)
+                iGetOut = New IO.FileStream(sFileName, IO.FileMode.Open, IO.FileAccess.Read)
                 iFileLength = Convert.ToInt32(iGetOut.Length)
                 abBytesOut = GetInstallFileHeaderBytes(sFileName, iFileLength)
                 ' File data lands right after the 255-byte header. For a 1000-byte file the header

@@ -66,9 +66,9 @@ Public Class ClientUtility
                                       ByVal sStartDir As String) As ListFilesRetStruct
 
         Dim ret As New ListFilesRetStruct
+        Dim nc As New WebClientUtility()
         Try
             Dim sErr As String = String.Empty
-            Dim nc As New WebClientUtility()
 
             Dim fl As New ArrayList
             Dim dl As New ArrayList
@@ -87,6 +87,7 @@ Public Class ClientUtility
 
             nc.Dispose()
         Catch ex As Exception
+            nc.Dispose()
             ret.SetErrors(ex.Message)
         End Try
 
@@ -96,9 +97,9 @@ Public Class ClientUtility
     Public Function GetRemoteFile(ByVal sWeb As String, ByVal sPathAndFile As String) As GetFileRetStruct
 
         Dim ret As New GetFileRetStruct
+        Dim nc As New WebClientUtility()
         Try
             Dim sErr As String = String.Empty
-            Dim nc As New WebClientUtility()
             ' Set before validation so an early failure still returns an empty FileBytes.
             Dim bo As Byte() = New Byte() {}
             ret.SetFileBytes(bo)
@@ -118,6 +119,7 @@ Public Class ClientUtility
 
             nc.Dispose()
         Catch ex As Exception
+            nc.Dispose()
             ret.SetErrors(ex.Message)
         End Try
 

@@ -81,6 +81,7 @@ Friend Class WebClientUtility
         Dim oNewStream As Stream = Nothing
         Dim oResponse As HttpWebResponse = Nothing
         Dim oReader As StreamReader = Nothing
+        Dim fs As FileStream = Nothing
         Dim sLastAction As String = String.Empty
         Dim msg As String
         Dim msgBytes() As Byte
@@ -133,9 +134,9 @@ Friend Class WebClientUtility
             End If
             ' Read file
             sLastAction = "Reading file " & sLocalFilePathAndName
-            ' Opened with FileMode.Open and the default read/write access, so the file must exist
-            ' and be openable for writing. Files of 2 GB or more fail in Convert.ToInt32.
-            Dim fs As New FileStream(sLocalFilePathAndName, FileMode.Open)
+            ' Opened read-only with FileMode.Open, so the file must exist. Files of 2 GB or more
+            ' fail in Convert.ToInt32.
+            fs = New FileStream(sLocalFilePathAndName, FileMode.Open, FileAccess.Read)
             iFileLen = Convert.ToInt32(fs.Length)
             ' Read the file bytes to the end of the file header
             msgBytes = GetFileHeaderBytes(sRemoteFileName, sUserName, sPassword, iFileLen)
@@ -195,6 +196,7 @@ Friend Class WebClientUtility
             ' The message starts with the step that failed, e.g. "Posting form data; " followed by
             ' the exception text.
             sErrors = sLastAction & "; " & ex.Message
+            If Not fs Is Nothing Then fs.Close()
             If Not oNewStream Is Nothing Then
                 Try
                     oNewStream.Close()
@@ -524,7 +526,8 @@ Friend Class WebClientUtility
             End If
             oMemStream.Close()
             oMemStream.Dispose()
-            bReturn = True
+            ' An error reply returns False.
+            bReturn = Not bXMLDocReceived
         Catch ex As System.Exception
             sErrors = sLastAction & "; " & ex.Message
             If Not oFileStream Is Nothing Then
@@ -632,6 +635,7 @@ Friend Class WebClientUtility
                 ' exception is caught and reported through sErrors.
                 sSubKeyValue = oRegKey.GetValue(CTMPHOMEREGKEY).ToString
                 sReturn = sSubKeyValue
+                oRegKey.Close()
             End If
 
         Catch ex As System.Exception
