@@ -433,6 +433,7 @@ Module Module1
                 ' string.
                 sValue = key.GetValue(CTMPHOMEREGKEY).ToString
                 sReturn = sValue
+                key.Close()
             End If
         Catch ex As Exception
             sErrors = sCurrentTask + ex.Message
