@@ -78,6 +78,7 @@ Namespace CTCommon
                 If oKey IsNot Nothing Then
                     sOp = "Reading " & HOSTREGKEY & "\" & sName & " value from registry"
                     sValue = oKey.GetValue(sName).ToString
+                    oKey.Close()
                 End If
             Catch ex As Exception
                 sErrors = sOp & "; " & ex.Message
