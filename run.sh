@@ -20,10 +20,10 @@ layout() {
   mkdir -p "$HOME_DIR/bin" "$HOME_DIR/BaseRemoteFiles" "$HOST/Inst1/Routines" "$HOST/Development/Bin" \
     "$PEER" "$REG/obvezo/msgpeerforphp" "$REG/routinehoststandin" "$SERVICEREG"
   # A new file for each, so that a running service keeps the files it has open.
-  cp --remove-destination 001_CTMsgWorker/src/$OUT/*.exe 001_CTMsgWorker/src/$OUT/*.dll 003_RalneNo/src/$OUT/RalneNo.dll "$HOME_DIR/bin/"
-  cp -n 001_CTMsgWorker/src/MsgPeerService.Config "$HOME_DIR/bin/"
-  cp 002_CTMsgWorkerConsole/src/SetServiceIdentity.vbs "$HOME_DIR/bin/"
-  cp -n 002_CTMsgWorkerConsole/src/BaseRemoteFiles/CTMPConfig.php "$HOME_DIR/BaseRemoteFiles/"
+  cp --remove-destination CTMsgWorker/src/$OUT/*.exe CTMsgWorker/src/$OUT/*.dll RalneNo/src/$OUT/RalneNo.dll "$HOME_DIR/bin/"
+  cp -n CTMsgWorker/src/MsgPeerService.Config "$HOME_DIR/bin/"
+  cp CTMsgWorkerConsole/src/SetServiceIdentity.vbs "$HOME_DIR/bin/"
+  cp -n CTMsgWorkerConsole/src/BaseRemoteFiles/CTMPConfig.php "$HOME_DIR/BaseRemoteFiles/"
   echo "<values><value name=\"CTMPPHP_HOME\" type=\"string\">$HOME_DIR</value></values>" \
     > "$REG/obvezo/msgpeerforphp/values.xml"
   echo "<values><value name=\"Home\" type=\"string\">$HOST</value>" \
@@ -57,13 +57,13 @@ case "$1" in
     peer
     if [ -z "$DISPLAY" ]; then (Xvfb :99 >/dev/null 2>&1 &); export DISPLAY=:99; fi
     export PATH=$PWD/stubs/Browser:$PATH
-    mono 002_CTMsgWorkerConsole/src/$OUT/CTMsgWorkerConsole.exe ;;
+    mono CTMsgWorkerConsole/src/$OUT/CTMsgWorkerConsole.exe ;;
   utils)
     layout
-    cd "$RUN" && mono ../004_CTMPUtils/src/$OUT/CTMPUtils.exe "${@:2}" ;;
+    cd "$RUN" && mono ../CTMPUtils/src/$OUT/CTMPUtils.exe "${@:2}" ;;
   example)
     layout
-    mono 003_RalneNo/example/$OUT/RalneNoExample.exe "${@:2}" ;;
+    mono RalneNo/example/$OUT/RalneNoExample.exe "${@:2}" ;;
   *)
     sed -n '2,10p' "$0" ;;
 esac
