@@ -439,9 +439,7 @@ Friend Class Common
         '
 
         Dim oHostWorker As CTSHost.HostWorker
-        Dim sPHCN As String = String.Empty
         Dim sSessionElements() As String
-        Dim sRemoteObjURI As String
         Dim sProcessName As String
 
         Try
@@ -489,7 +487,6 @@ Friend Class Common
         '
 
         Dim iPID As Integer 'Return value
-        Dim sPHCN As String = String.Empty
         Dim sSessionElements() As String
 
         Try
@@ -524,9 +521,7 @@ Friend Class Common
         '
 
         Dim oHostWorker As CTSHost.HostWorker
-        Dim sPHCN As String = String.Empty
         Dim sSessionElements() As String
-        Dim sRemoteObjURI As String
         Dim sProcessName As String
 
         Try
@@ -589,7 +584,6 @@ Friend Class Common
                     sRequestTime = parts(0)
                     sRequestTimeOut = parts(2)
                     dbtUnivTime = New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-                    dbtUnivTime = dbtUnivTime.ToUniversalTime()
 
                     'Convert request time to double
                     If sRequestTime.Length > 3 Then

@@ -76,7 +76,7 @@ Public Class LogUtil
     ''' </summary>
     Public Sub LogOutput(ByVal iLevel As Integer, ByVal sLogSource As String, ByVal sMessage As String)
         'get output log level from site-specific hashtable
-        Dim iOutputLvl As Integer = 4
+        Dim iOutputLvl As Integer = Constants.LogLevel.DetailedDebug
         If moLogLevelHT.Item(sLogSource.ToUpper) IsNot Nothing Then
             ' The stored value is converted outside the Try, so a value not convertible to
             ' Integer throws to the caller.
@@ -117,14 +117,14 @@ Public Class LogUtil
                 ' Clamping happens after the threshold test, so a level-7 message is filtered
                 ' as 7 but written and raised as Verbose; zero or negative levels become
                 ' Error.
-                If iLevel >= 4 Then iLevel = 4
-                If iLevel <= 1 Then iLevel = 1
+                If iLevel >= Constants.LogLevel.DetailedDebug Then iLevel = Constants.LogLevel.DetailedDebug
+                If iLevel <= Constants.LogLevel.Errors Then iLevel = Constants.LogLevel.Errors
                 Select Case iLevel
-                    Case 4
+                    Case Constants.LogLevel.DetailedDebug
                         sLevelText = "Verbose"
-                    Case 3
+                    Case Constants.LogLevel.Info
                         sLevelText = "Info"
-                    Case 2
+                    Case Constants.LogLevel.Warnings
                         sLevelText = "Warn"
                     Case Else
                         sLevelText = "Error"

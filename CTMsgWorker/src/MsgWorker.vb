@@ -223,8 +223,8 @@ Public Class MsgWorker
                     ' A site without a PeerFileRetentionDays or LocalFileRetentionDays element
                     ' keeps 5 days, the same fallback as for a value below 1.
                     oWebSiteConfig = New CTMsgWorker.MsgWorker.WebSiteConfig
-                    oWebSiteConfig.PeerFileRetentionDays = 5
-                    oWebSiteConfig.LocalFileRetentionDays = 5
+                    oWebSiteConfig.PeerFileRetentionDays = Constants.DEFAULTPEERRETDAYS
+                    oWebSiteConfig.LocalFileRetentionDays = Constants.DEFAULTLOCALRETDAYS
                     oWebSiteConfig.Name = oConfigNode.Name
                     oWebSiteConfig.BaseURL = String.Empty
                     oWebSiteConfig.RetrieveRequestsTimeout = miDefaultReqPullTimeout
@@ -271,7 +271,7 @@ Public Class MsgWorker
                                 ' example, "30" becomes 30000. Zero, negative or unparsable values
                                 ' give 60000.
                                 If iTimeoutSecs < 1 Then
-                                    oWebSiteConfig.RetrieveRequestsTimeout = 60000
+                                    oWebSiteConfig.RetrieveRequestsTimeout = miDefaultReqPullTimeout
                                 Else
                                     oWebSiteConfig.RetrieveRequestsTimeout = iTimeoutSecs * 1000
                                 End If
@@ -284,7 +284,7 @@ Public Class MsgWorker
                                 End Try
 
                                 If iTimeoutSecs < 1 Then
-                                    oWebSiteConfig.PushResponseTimeout = 60000
+                                    oWebSiteConfig.PushResponseTimeout = miDefaultRespPushTimeout
                                 Else
                                     oWebSiteConfig.PushResponseTimeout = iTimeoutSecs * 1000
                                 End If
@@ -301,7 +301,7 @@ Public Class MsgWorker
                                 End Try
 
                                 If iRetentionDays <= 0 Then
-                                    iRetentionDays = 5
+                                    iRetentionDays = Constants.DEFAULTPEERRETDAYS
                                 End If
                                 oWebSiteConfig.PeerFileRetentionDays = iRetentionDays
                             ElseIf oSubConfigNode.Name.ToUpper = "LocalFileRetentionDays".ToUpper Then
@@ -313,7 +313,7 @@ Public Class MsgWorker
                                 End Try
 
                                 If iRetentionDays <= 0 Then
-                                    iRetentionDays = 5
+                                    iRetentionDays = Constants.DEFAULTLOCALRETDAYS
                                 End If
                                 oWebSiteConfig.LocalFileRetentionDays = iRetentionDays
                             End If
@@ -352,7 +352,7 @@ Public Class MsgWorker
         Dim oInProgRequestStruct As Common.InProgRequestStruct
         Dim oInProgReqIDsAL As ArrayList
         Dim oServerStatStruct As CTCommon.Common.ServerStatStruct
-        Dim iProcessIDsStoppedAL As ArrayList
+        Dim oProcessIDsStoppedAL As ArrayList
         Dim oInProgRequestsHT As Hashtable
         Dim sMsg As String = String.Empty
         Dim sRequest As String
@@ -361,7 +361,7 @@ Public Class MsgWorker
         Dim sWebSite As String = String.Empty
 
         sSessionID = String.Empty
-        iProcessIDsStoppedAL = New ArrayList
+        oProcessIDsStoppedAL = New ArrayList
         oInProgRequestsHT = New Hashtable
         sRequest = String.Empty
 
@@ -375,7 +375,7 @@ Public Class MsgWorker
 
                 oInProgRequestsHT.Clear()
                 oInProgReqIDsAL.Clear()
-                iProcessIDsStoppedAL.Clear()
+                oProcessIDsStoppedAL.Clear()
 
                 oInProgRequestsHT = moInProgRequestsAccessor.GetInProgressRequestsForWeb(sWebSite)
                 ' The keys are copied to a list first, so the loop below doesn't enumerate the
@@ -403,7 +403,7 @@ Public Class MsgWorker
                                 ' One process can host several sessions. Tracking killed IDs means
                                 ' each process is killed at most once per site; the list is
                                 ' cleared for each site.
-                                If Not iProcessIDsStoppedAL.Contains(iProcID) Then
+                                If Not oProcessIDsStoppedAL.Contains(iProcID) Then
                                     'get process ID of process hosting session in IIS
                                     oServerStatStruct = New CTCommon.Common.ServerStatStruct
                                     sMsg = "Determining if process handling request is still running; session id = " & sSessionID
@@ -416,7 +416,7 @@ Public Class MsgWorker
                                             sMsg = "Stopping process hosting session " & sSessionID
                                             'kill the process
                                             Process.GetProcessById(iProcID).Kill()
-                                            iProcessIDsStoppedAL.Add(iProcID)
+                                            oProcessIDsStoppedAL.Add(iProcID)
                                         End If
                                     End If
                                 End If
@@ -449,7 +449,7 @@ Public Class MsgWorker
         Dim oReqRetFileNamesAL As ArrayList
         Dim oWebConfigStruct As WebSiteConfig
         Dim oAcksDoc As XmlDocument
-        Dim bResult As Boolean
+        Dim bNetworkError As Boolean
 
         oWebConfigStruct = CType(oParams, WebSiteConfig)
         sPreReqDir = String.Empty
@@ -518,7 +518,7 @@ Public Class MsgWorker
                 oAcksDoc = New XmlDocument
                 oAcksDoc.LoadXml("<AckMsg><AuthHdr><Uname /><Pwd /></AuthHdr><Acks /><Timeout /></AckMsg>")
                 oAcksDoc.SelectSingleNode("//AckMsg/Timeout").InnerText = _
-                        CType(oWebConfigStruct.RetrieveRequestsTimeout / 1000 - 15.0, String)
+                        CType(oWebConfigStruct.RetrieveRequestsTimeout / 1000 - Constants.REQRETRTIMEOUTALLOTMENT, String)
                 oAcksDoc.SelectSingleNode("//AckMsg/AuthHdr/Uname").InnerText = oWebConfigStruct.Username
                 oAcksDoc.SelectSingleNode("//AckMsg/AuthHdr/Pwd").InnerText = oWebConfigStruct.Password
 
@@ -534,18 +534,18 @@ Public Class MsgWorker
                 Using oWebClientWorker As New WebClientWorker
                     sRetVal = String.Empty
                     sErr = String.Empty
-                    bResult = False
+                    bNetworkError = False
 
                     If Not oWebClientWorker.DoPost(sWebPage, oWebConfigStruct.RetrieveRequestsTimeout, _
                                 "acks=" & HttpUtility.UrlEncode(oAcksDoc.InnerXml), sRetVal, _
-                                bResult, sErr) Then
+                                bNetworkError, sErr) Then
 
-                        ' Failures that DoPost reports with bResult True are counted as consecutive
-                        ' network errors. The first two are each logged. The third is logged with a
-                        ' note that logging is being reduced. After that, at most one entry is logged
-                        ' every 900 seconds. Any other failure, and any successful round trip, resets
-                        ' the count.
-                        If bResult Then
+                        ' Failures that DoPost reports with bNetworkError True are counted as
+                        ' consecutive network errors. The first two are each logged. The third is
+                        ' logged with a note that logging is being reduced. After that, at most one
+                        ' entry is logged every 900 seconds. Any other failure, and any successful
+                        ' round trip, resets the count.
+                        If bNetworkError Then
                             iNetworkTimeoutCount += 1
                             If iNetworkTimeoutCount >= 3 Then
                                 If iNetworkTimeoutCount = 3 Then
@@ -662,7 +662,7 @@ Public Class MsgWorker
     ''' </summary>
     Private Sub AssignRequestProcessors(ByVal oParams As Object)
         Dim sMsg As String = String.Empty
-        Dim bResult1, bResult2, bResult3, bResult4, bResult5 As Boolean
+        Dim bResponseExists, bResponseArchived, bRequestArchived, bRequestInProgress, bResponsePostInProgress As Boolean
         Dim oRespLevelFileNamesAL As ArrayList
         Dim oInProgRequestStruct As Common.InProgRequestStruct
         Dim oMasterReqIDsAL, oEarlierReqIDsAL As ArrayList
@@ -673,7 +673,7 @@ Public Class MsgWorker
         Dim sErrorMsg, sPreReqDir, sReqArchDir, sReqErrDir, sReqTimeoutDir As String
         Dim sRespArchDir As String
         Dim sRequestFileName, sRequestID, sReqArchFileName As String
-        Dim sResponseFileName, sResponseArchFileName, sResponseTimeoutFileName, sRespTimeoutFileName, sResponseLevelFilename As String
+        Dim sResponseFileName, sResponseArchFileName, sReqTimeoutFileName, sResponseLevelFilename As String
         Dim sReqWebPage As String
 
         oWebsiteConfig = CType(oParams, WebSiteConfig)
@@ -693,11 +693,10 @@ Public Class MsgWorker
         sRequestID = String.Empty
         sRequestFileName = String.Empty
         sResponseFileName = String.Empty
-        sResponseTimeoutFileName = String.Empty
+        sReqTimeoutFileName = String.Empty
         sReqArchFileName = String.Empty
         sReqWebPage = String.Empty
         sResponseArchFileName = String.Empty
-        sRespTimeoutFileName = String.Empty
 
         oRespLevelFileNamesAL = New ArrayList
         oEarlierReqIDsAL = New ArrayList
@@ -762,64 +761,61 @@ Public Class MsgWorker
                 For Each sRequestID In oMasterReqIDsAL
                     sRequestFileName = sPreReqDir & sRequestID & ".xml"
                     sResponseFileName = sRespDir & sRequestID & ".xml"
-                    sResponseTimeoutFileName = sReqTimeoutDir & sRequestID & ".xml"
+                    sReqTimeoutFileName = sReqTimeoutDir & sRequestID & ".xml"
                     sReqArchFileName = sReqArchDir & sRequestID & ".xml"
                     sResponseArchFileName = sRespArchDir & sRequestID & ".xml"
-                    sRespTimeoutFileName = sRespTimeoutDir & sRequestID & ".xml"
 
 
-                    ' Five flags give this request's state. 1: a response file sits in resp. 2: a
-                    ' response copy sits in resparch. 3: a request copy sits in reqarch. 4: the
-                    ' request is marked in progress in memory. 5: a response post is marked in
-                    ' progress. All five are sampled here, once per request per pass. The branches
-                    ' below act on these snapshots, not on fresh file checks.
-                    bResult1 = False
-                    bResult2 = False
-                    bResult3 = False
-                    bResult4 = False
-                    bResult5 = False
+                    ' These five flags give this request's state. They are sampled here, once per
+                    ' request per pass. The branches below act on these snapshots, not on fresh
+                    ' file checks.
+                    bResponseExists = False
+                    bResponseArchived = False
+                    bRequestArchived = False
+                    bRequestInProgress = False
+                    bResponsePostInProgress = False
 
                     sMsg = "Determining if the request appears to be in progress in the in-memory collection"
                     oInProgRequestStruct = New Common.InProgRequestStruct
                     If moInProgRequestsAccessor.GetInProgressRequest(oWebsiteConfig.Name, sRequestID.ToUpper, oInProgRequestStruct) Then
-                        bResult4 = True
+                        bRequestInProgress = True
                     End If
 
                     sMsg = "Determining if file exists in response directory"
                     If File.Exists(sResponseFileName) Then
-                        bResult1 = True
+                        bResponseExists = True
                     End If
 
                     sMsg = "Determining if file exists in response archive directory"
                     If File.Exists(sResponseArchFileName) Then
-                        bResult2 = True
+                        bResponseArchived = True
                     End If
 
                     sMsg = "Determining if file exists in request archive directory"
                     If File.Exists(sReqArchFileName) Then
-                        bResult3 = True
+                        bRequestArchived = True
                     End If
 
                     sMsg = "Determining if the response posting appears to be in progress in the in-memory collection"
 
                     If moInProgResponsesAccessor.InProgressResponseExists(oWebsiteConfig.Name, sRequestID.ToUpper) Then
-                        bResult5 = True
+                        bResponsePostInProgress = True
                     End If
 
 
-                    ' When a response is already on disk, the in-memory entry is dropped. bResult4
-                    ' keeps its sampled value, so the branches below still treat the request as in
-                    ' progress for this pass.
-                    If (bResult1 Or bResult2) And bResult4 Then
+                    ' When a response is already on disk, the in-memory entry is dropped.
+                    ' bRequestInProgress keeps its sampled value, so the branches below still treat
+                    ' the request as in progress for this pass.
+                    If (bResponseExists Or bResponseArchived) And bRequestInProgress Then
                         'try to remove in progress request entries for requests with 
                         'already complete response files for quick removal from memory
                         moInProgRequestsAccessor.RemoveInProgressRequest(oWebsiteConfig.Name, sRequestID.ToUpper)
                     End If
 
                     'can at least move all new requests to the timeout directory
-                    If Not bResult1 _
-                        And Not bResult2 _
-                        And Not bResult4 Then
+                    If Not bResponseExists _
+                        And Not bResponseArchived _
+                        And Not bRequestInProgress Then
                         'log the fact that processing has actually started
                         oInProgRequestStruct = New Common.InProgRequestStruct
                         oInProgRequestStruct.RequestID = sRequestID.ToUpper
@@ -835,12 +831,12 @@ Public Class MsgWorker
 
                             Try
                                 'move it to the timeout directory
-                                If File.Exists(sResponseTimeoutFileName) Then
+                                If File.Exists(sReqTimeoutFileName) Then
                                     sMsg = "Request " & sRequestID & " has timed out, so deleting the request file"
                                     File.Delete(sRequestFileName)
                                 Else
                                     sMsg = "Request " & sRequestID & " has timed out, so moving the request file to the timeout directory"
-                                    File.Move(sRequestFileName, sResponseTimeoutFileName)
+                                    File.Move(sRequestFileName, sReqTimeoutFileName)
                                 End If
                             Catch exc As Exception
                                 moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebsiteConfig.Name, _
@@ -864,9 +860,9 @@ Public Class MsgWorker
 
                             ' The in-progress entry set just above must come before the work item
                             ' is queued. The next pass runs about 250 ms later, and it must see
-                            ' bResult4 True so it doesn't dispatch the same request a second time.
-                            ' If the order is swapped, a slow start could see a request processed
-                            ' twice.
+                            ' bRequestInProgress True so it doesn't dispatch the same request a
+                            ' second time. If the order is swapped, a slow start could see a request
+                            ' processed twice.
                             System.Threading.ThreadPool.QueueUserWorkItem( _
                                 New System.Threading.WaitCallback( _
                                 AddressOf ProcessRequestRoutine), oRequestAsgmnt)
@@ -878,7 +874,7 @@ Public Class MsgWorker
                     ' A response that is ready, not archived and not being posted is queued for
                     ' posting. The mark is added so the following passes skip it until
                     ' PostRequestResponse removes it.
-                    If bResult1 And Not bResult2 And Not bResult5 Then
+                    If bResponseExists And Not bResponseArchived And Not bResponsePostInProgress Then
 
                         sMsg = "Assigning a thread to post response for request " & sRequestID
                         moLogUtil.LogOutput(Constants.LogLevel.DetailedDebug, oWebsiteConfig.Name, _
@@ -899,7 +895,7 @@ Public Class MsgWorker
                               New System.Threading.WaitCallback( _
                               AddressOf PostRequestResponse), oResponseAsgmnt)
 
-                        bResult5 = True
+                        bResponsePostInProgress = True
                         moInProgResponsesAccessor.AddInProgressResponse(oWebsiteConfig.Name, sRequestID.ToUpper)
                     End If
 
@@ -907,7 +903,7 @@ Public Class MsgWorker
                     ' the file is moved to reqtimeout. The in-memory entry is removed only after a
                     ' successful move. If the move throws, both the file and the entry stay and
                     ' the step repeats on the next pass.
-                    If Not bResult1 And Not bResult2 And bResult4 Then
+                    If Not bResponseExists And Not bResponseArchived And bRequestInProgress Then
 
                         If Common.AssumedReqProcessFailureTime(sRequestID) < Now.ToUniversalTime Then
 
@@ -915,7 +911,7 @@ Public Class MsgWorker
                                 'move the request file to the timeout directory 
                                 '  if the time configured for answering the request elapses
                                 sMsg = "Moving the request file to the timeout directory since the allowed response time has elapsed for request " & sRequestID
-                                File.Move(sRequestFileName, sResponseTimeoutFileName)
+                                File.Move(sRequestFileName, sReqTimeoutFileName)
 
                                 sMsg = "Removing in-progress indicator for request " & sRequestID & " because the timeout has elapsed"
                                 moLogUtil.LogOutput(Constants.LogLevel.DetailedDebug, oWebsiteConfig.Name, _
@@ -936,13 +932,13 @@ Public Class MsgWorker
                     ' and then deleted. If it already has one, the archived response is posted
                     ' again, but only before the failure time. In both cases the request file is
                     ' removed, so the ID drops out of later passes.
-                    If bResult2 And Not bResult5 Then
+                    If bResponseArchived And Not bResponsePostInProgress Then
 
-                        If Not bResult3 Then
+                        If Not bRequestArchived Then
 
                             Try
-                                ' The existence check is repeated because bResult3 was sampled
-                                ' earlier in the pass.
+                                ' The existence check is repeated because bRequestArchived was
+                                ' sampled earlier in the pass.
                                 If Not File.Exists(sReqArchFileName) Then
                                     sMsg = "Copying the request file to the archive directory since the response archive file already exists for request " & sRequestID
                                     File.Copy(sRequestFileName, sReqArchFileName, True)
@@ -980,7 +976,7 @@ Public Class MsgWorker
                                       New System.Threading.WaitCallback( _
                                       AddressOf PostRequestResponse), oResponseAsgmnt)
 
-                                bResult5 = True
+                                bResponsePostInProgress = True
 
                                 moInProgResponsesAccessor.AddInProgressResponse(oWebsiteConfig.Name, sRequestID.ToUpper)
 
@@ -1000,7 +996,7 @@ Public Class MsgWorker
 
                         ' After archiving, a leftover copy in resp is deleted so the sweep below
                         ' does not move it to resptimeout.
-                        If bResult1 Then
+                        If bResponseExists Then
                             Try
                                 sMsg = "Deleting response file since the response archive file already exists for request " & sRequestID
                                 File.Delete(sResponseFileName)
@@ -1063,7 +1059,7 @@ Public Class MsgWorker
         Dim sErr As String
         Dim oStruct As CTMsgWorker.Common.RequestRoutine
         Dim sRespFileName As String
-        Dim b, bRetrySession, bNewSessionReqd As Boolean
+        Dim bRetVal, bRetrySession, bNewSessionReqd As Boolean
         Dim iReason As Integer
         Dim oOutputArgsColl, oOutputArgValuesAL, oInstancePropsAL As ArrayList
         Dim oSessionEntry As CTRClient.SessionEntry
@@ -1114,7 +1110,7 @@ Public Class MsgWorker
                 moInProgRequestsAccessor.SetInProgressRequest(sWebName, oInProgRequestStruct)
 
                 sMsg = "Making call to BasicRoutineCall1 for request " & sRequestID
-                b = oSessionEntry.BasicRoutineCall1( _
+                bRetVal = oSessionEntry.BasicRoutineCall1( _
                             oStruct.SessionID, _
                             oStruct.Inst, _
                             oStruct.App, _
@@ -1124,7 +1120,7 @@ Public Class MsgWorker
                             oOutputArgValuesAL, _
                             oInstancePropsAL)
 
-                If Not b Then
+                If Not bRetVal Then
                     'if the call was just bounced due to a timeout on the client end, attempt to create 
                     '  a new session rather than bailing out
 
@@ -1134,14 +1130,14 @@ Public Class MsgWorker
                     ' equal to "12001" skips that retry and goes to obtaining a new session
                     ' instead.
                     If oOutputArgValuesAL.Count > 0 _
-                        AndAlso oOutputArgValuesAL(0) = CStr(12001) Then
+                        AndAlso oOutputArgValuesAL(0) = "12001" Then
                         bNewSessionReqd = True
                         bRetrySession = False
                     End If
 
                     If bRetrySession Then
 
-                        b = oSessionEntry.BasicRoutineCall1( _
+                        bRetVal = oSessionEntry.BasicRoutineCall1( _
                             oStruct.SessionID, _
                             oStruct.Inst, _
                             oStruct.App, _
@@ -1158,7 +1154,7 @@ Public Class MsgWorker
                                     oMsgWorkerRequestAsgmnt.ResponseFileName, _
                                             sRequestID, _
                                             oStruct.SessionID, _
-                                            b, _
+                                            bRetVal, _
                                             oOutputArgsColl, _
                                             oOutputArgValuesAL, _
                                             oInstancePropsAL, _
@@ -1175,7 +1171,7 @@ Public Class MsgWorker
                                 oMsgWorkerRequestAsgmnt.ResponseFileName, _
                                         sRequestID, _
                                         oStruct.SessionID, _
-                                        b, _
+                                        bRetVal, _
                                         oOutputArgsColl, _
                                         oOutputArgValuesAL, _
                                         oInstancePropsAL, _
@@ -1191,17 +1187,17 @@ Public Class MsgWorker
 
             If bNewSessionReqd Then
                 sMsg = "Attempting to obtain a new session for request " & sRequestID
-                b = oSessionEntry.ObtainSession(sSessionID, oStruct.Inst, oStruct.App, iReason)
+                bRetVal = oSessionEntry.ObtainSession(sSessionID, oStruct.Inst, oStruct.App, iReason)
 
-                If Not b Then
+                If Not bRetVal Then
                     'try again; if failed, give up
-                    b = oSessionEntry.ObtainSession(sSessionID, oStruct.Inst, oStruct.App, iReason)
+                    bRetVal = oSessionEntry.ObtainSession(sSessionID, oStruct.Inst, oStruct.App, iReason)
                 End If
 
                 ' When both session attempts fail, no response file is written and the in-progress
                 ' entry stays. AssignRequestProcessors then moves the request to reqtimeout once
                 ' AssumedReqProcessFailureTime has passed.
-                If Not b Then
+                If Not bRetVal Then
                     Try
                         ' If iReason is not a defined member of the enum, ToString returns its
                         ' number as text, so the log still carries the code.
@@ -1221,7 +1217,7 @@ Public Class MsgWorker
                     moInProgRequestsAccessor.SetInProgressRequest(sWebName, oInProgRequestStruct)
 
                     sMsg = "Making call to BasicRoutineCall1 for request " & sRequestID
-                    b = oSessionEntry.BasicRoutineCall1( _
+                    bRetVal = oSessionEntry.BasicRoutineCall1( _
                             sSessionID, _
                             oStruct.Inst, _
                             oStruct.App, _
@@ -1231,7 +1227,7 @@ Public Class MsgWorker
                             oOutputArgValuesAL, _
                             oInstancePropsAL)
 
-                    If Not b _
+                    If Not bRetVal _
                     AndAlso oOutputArgValuesAL.Count > 0 Then
                         Try
                             ' For these three values, the call is repeated once with sSessionID
@@ -1242,7 +1238,7 @@ Public Class MsgWorker
                                 CType(oOutputArgValuesAL(0), Integer) = 12004 _
                                 Or CType(oOutputArgValuesAL(0), Integer) = 12005 Then
                                 sSessionID = String.Empty
-                                b = oSessionEntry.BasicRoutineCall1( _
+                                bRetVal = oSessionEntry.BasicRoutineCall1( _
                                         sSessionID, _
                                         oStruct.Inst, _
                                         oStruct.App, _
@@ -1263,7 +1259,7 @@ Public Class MsgWorker
                                 oMsgWorkerRequestAsgmnt.ResponseFileName, _
                                         sRequestID, _
                                         sSessionID, _
-                                        b, _
+                                        bRetVal, _
                                         oOutputArgsColl, _
                                         oOutputArgValuesAL, _
                                         oInstancePropsAL, _
@@ -1301,10 +1297,10 @@ Public Class MsgWorker
         Dim sRequestID As String = String.Empty
         Dim oQuitTime As DateTime
         Dim i As Integer
-        Dim bResult, bCompleted, bStart As Boolean
+        Dim bNetworkError, bCompleted, bStart As Boolean
         Dim oResponseAsgmnt As ResponseAssignment
         Dim oOutDoc As XmlDocument
-        Dim o As Object
+        Dim oRetDoc As XmlDocument
         Dim oWebClientWorker As WebClientWorker
         Dim sLoadResult, sRemoteReturnValue As String
 
@@ -1316,7 +1312,7 @@ Public Class MsgWorker
             oWebClientWorker = New WebClientWorker
             sRemoteReturnValue = String.Empty
             oOutDoc = New XmlDocument
-            oQuitTime = DateAdd(DateInterval.Second, 60, Now.ToUniversalTime)
+            oQuitTime = DateAdd(DateInterval.Second, Constants.WRITERESPFILETIMEOUTSECS, Now.ToUniversalTime)
             sErr = String.Empty
             moLogUtil.LogOutput(Constants.LogLevel.DetailedDebug, sWebName, "Starting process of posting prepared response to request " & sRequestID & " back to the remote peer")
 
@@ -1348,7 +1344,7 @@ Public Class MsgWorker
             oOutDoc.SelectSingleNode("//Resp/AuthHdr/Uname").InnerText = oResponseAsgmnt.Username
             oOutDoc.SelectSingleNode("//Resp/AuthHdr/Pwd").InnerText = oResponseAsgmnt.Password
 
-            oQuitTime = DateAdd(DateInterval.Second, 600, Now.ToUniversalTime)
+            oQuitTime = DateAdd(DateInterval.Second, Constants.POSTRESPMETHODDURATIONSECS, Now.ToUniversalTime)
             ' Posting is retried every 2 seconds for up to 600 seconds. Only the first failure is
             ' logged. When the window ends without success, the mark is removed without a log
             ' entry, and the next pass queues the post again because the response is still
@@ -1360,7 +1356,7 @@ Public Class MsgWorker
                         oResponseAsgmnt.PostResponseTimeout, _
                         "resp=" & HttpUtility.UrlEncode(oOutDoc.InnerXml), _
                         sRemoteReturnValue, _
-                        bResult, _
+                        bNetworkError, _
                         sLoadResult)
 
                 If bCompleted Then
@@ -1373,7 +1369,7 @@ Public Class MsgWorker
                     i += 1
                 End If
 
-                Thread.Sleep(2000)
+                Thread.Sleep(Constants.SLEEPMILLSBETWEENFAILEDRESPPOSTS)
             Loop
 
             If Not bCompleted Then
@@ -1381,18 +1377,18 @@ Public Class MsgWorker
             Else
                 'response posting completed
                 sLogMsg = "Loading response after completing call to push response for request " & sRequestID
-                o = New XmlDocument
-                o.XmlResolver = Nothing
-                o.LoadXml(sRemoteReturnValue.Trim)
+                oRetDoc = New XmlDocument
+                oRetDoc.XmlResolver = Nothing
+                oRetDoc.LoadXml(sRemoteReturnValue.Trim)
                 sErr = String.Empty
                 ' The peer's Ret value is compared here without regard to case. A reply without
                 ' that node throws, and the outer Catch clears the mark after 2 seconds.
-                If o.SelectSingleNode("//AcRespRet/Ret").InnerText.ToLower = "true" Then
+                If oRetDoc.SelectSingleNode("//AcRespRet/Ret").InnerText.ToLower = "true" Then
                     ' The archive file is written before the in-progress mark is removed below.
-                    ' Once resparch holds the file, bResult2 is True, so later passes never queue
-                    ' another post for this request. If the removal came first, a pass in between
-                    ' would see a response file with no archive and no post running, and it would
-                    ' post again.
+                    ' Once resparch holds the file, bResponseArchived is True, so later passes
+                    ' never queue another post for this request. If the removal came first, a pass
+                    ' in between would see a response file with no archive and no post running, and
+                    ' it would post again.
                     If oResponseAsgmnt.CreateArchiveFile Then
                         sLogMsg = "Call to push response for request " & sRequestID & " succeeded, so creating file in response archive directory"
                         moLogUtil.LogOutput(Constants.LogLevel.DetailedDebug, sWebName, _
@@ -1408,12 +1404,12 @@ Public Class MsgWorker
 
                 Else
                     sLogMsg = "Call to push response for request " & sRequestID & " succeeded, but the return value from the remote peer was false; " & _
-                                o.SelectSingleNode("//AcRespRet/Errs").InnerText
+                                oRetDoc.SelectSingleNode("//AcRespRet/Errs").InnerText
                     moLogUtil.LogOutput(Constants.LogLevel.Errors, sWebName, "PostRequestResponse(): request " & sRequestID & _
                         ", " & sLogMsg)
                     ' The 2-second pause before clearing the mark delays the next pass from
                     ' queuing the same post again.
-                    Thread.Sleep(2000)
+                    Thread.Sleep(Constants.SLEEPMILLSBETWEENFAILEDRESPPOSTS)
                     moInProgResponsesAccessor.RemoveInProgressResponse(sWebName, sRequestID.ToUpper)
                 End If
             End If
@@ -1425,7 +1421,7 @@ Public Class MsgWorker
             moLogUtil.LogOutput(Constants.LogLevel.Errors, sWebName, "PostRequestResponse(): request " & sRequestID & _
                            ", " & sLogMsg & "; " & exc.Message)
             Try
-                Thread.Sleep(2000)
+                Thread.Sleep(Constants.SLEEPMILLSBETWEENFAILEDRESPPOSTS)
                 moInProgResponsesAccessor.RemoveInProgressResponse(sWebName, sRequestID.ToUpper)
             Catch ex As Exception
 
@@ -1438,7 +1434,7 @@ Public Class MsgWorker
         Dim oWebSiteConfig As WebSiteConfig
         Dim sMsg, sError, sPostURL As String
         Dim sRetVal As String
-        Dim bResult As Boolean
+        Dim bNetworkError As Boolean
         Dim oOutDoc As XmlDocument
         Dim oInDoc As XmlDocument
         Dim oWebClientWorker As WebClientWorker
@@ -1474,10 +1470,10 @@ Public Class MsgWorker
                 oWebClientWorker = New WebClientWorker
                 sRetVal = String.Empty
                 sError = String.Empty
-                If Not oWebClientWorker.DoPost(sPostURL, 7200 * 1000, _
+                If Not oWebClientWorker.DoPost(sPostURL, Constants.PURGEREQTIMEOUT * 1000, _
                                 "purge=" & HttpUtility.UrlEncode(oOutDoc.InnerXml), _
                                 sRetVal, _
-                                bResult, _
+                                bNetworkError, _
                                 sError) Then
                     moLogUtil.LogOutput(Constants.LogLevel.Errors, oWebSiteConfig.Name, _
                             "PurgePeerFiles(): " & sMsg & "; " & sError)
@@ -1503,7 +1499,7 @@ Public Class MsgWorker
                         "PurgePeerFiles(): " & sMsg & "; " & exc.Message)
             End Try
             'run again in 6 hours
-            Thread.Sleep(21600000)
+            Thread.Sleep(Constants.REMOTEPURGEJOBSLEEPINTERVAL)
         Loop
 
     End Sub
@@ -1617,7 +1613,7 @@ Public Class MsgWorker
                         "PurgeLocalFiles(): " & sMsg & "; " & exc.Message)
             End Try
             'run again in 6 hours
-            Thread.Sleep(21600000)
+            Thread.Sleep(Constants.LOCALPURGEJOBSLEEPINTERVAL)
         Loop
 
     End Sub

@@ -12,8 +12,8 @@ Friend Class WebClientWorker
     ''' <summary>
     ''' Posts sPostData (form data such as "acks=...") to sURL, waiting iTimeout milliseconds.
     ''' Returns True with the reply's body in sRetVal when the reply came back. On failure returns
-    ''' False with sErrors set, and bResult True when the failure was a network failure, i.e. its
-    ''' message holds one of the texts in Constants.WEBTIMEDOUTMSGS.
+    ''' False with sErrors set, and bNetworkError True when the failure was a network failure, i.e.
+    ''' its message holds one of the texts in Constants.WEBTIMEDOUTMSGS.
     ''' Does not throw an exception.
     ''' </summary>
     Friend Function DoPost( _
@@ -21,7 +21,7 @@ Friend Class WebClientWorker
      ByVal iTimeout As Integer, _
      ByVal sPostData As String, _
      ByRef sRetVal As String, _
-     ByRef bResult As Boolean, _
+     ByRef bNetworkError As Boolean, _
      ByRef sErrors As String) _
      As Boolean
 
@@ -32,7 +32,7 @@ Friend Class WebClientWorker
         Dim abData() As Byte
         Dim sMsg As String
 
-        bResult = False
+        bNetworkError = False
         Try
             sOp = "Preparing post to " & sURL
             abData = Encoding.UTF8.GetBytes(sPostData)
@@ -60,7 +60,7 @@ Friend Class WebClientWorker
             sErrors = sOp & "; " & ex.Message
             For Each sMsg In Constants.WEBTIMEDOUTMSGS.Split("|"c)
                 If ex.Message.IndexOf(sMsg, StringComparison.OrdinalIgnoreCase) >= 0 Then
-                    bResult = True
+                    bNetworkError = True
                 End If
             Next
         End Try
