@@ -7,7 +7,6 @@ Public Class About
     Private Sub lblURL_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lblURL.LinkClicked
 
         Dim stinfo As ProcessStartInfo = New ProcessStartInfo
-        Dim p As Process
 
         Try
             stinfo.UseShellExecute = True
@@ -15,7 +14,7 @@ Public Class About
             ' The label's displayed text is the address the browser opens, so changing that text
             ' also changes where the link goes.
             stinfo.Arguments = "-new " & Me.lblURL.Text
-            p = Process.Start(stinfo)
+            Process.Start(stinfo)
         Catch ex As Exception
         End Try
     End Sub

@@ -22,12 +22,12 @@ Public Class AddWeb
         ElseIf oResult = Windows.Forms.DialogResult.Yes Then
             If ValidateWebName() Then
                 Dim sCurrStep As String = String.Empty
-                Dim sCTMPTopLevelDirName As String = String.Empty
+                Dim sHomeErrors As String = String.Empty
                 Try
                     Dim oXMLDoc As New System.Xml.XmlDocument
                     sCurrStep = "Reading registry for base settings"
-                    Dim sCTMPHome As String = Utils.GetCTMPHome(sCTMPTopLevelDirName)
-                    sCTMPTopLevelDirName = String.Empty
+                    Dim sCTMPHome As String = Utils.GetCTMPHome(sHomeErrors)
+                    sHomeErrors = String.Empty
 
                     sCurrStep = "Determining service directory name"
                     sCTMPHome = sCTMPHome.Trim
@@ -54,14 +54,14 @@ Public Class AddWeb
                     ' first to keep the tag within A-Z, 0-9 and _.
                     oNodeStr.AppendLine("<" & txtWebName.Text.Trim & ">")
                     oNodeStr.AppendLine("<BaseURL>http://localhost</BaseURL>")
-                    oNodeStr.AppendLine("<LogLevel>" & 4 & "</LogLevel>")
-                    oNodeStr.AppendLine("<ReqPullTimeout>" & 60 & "</ReqPullTimeout>")
-                    oNodeStr.AppendLine("<RespPushTimeout>" & 60 & "</RespPushTimeout>")
+                    oNodeStr.AppendLine("<LogLevel>" & CTMsgWorker.Constants.LogLevel.DetailedDebug & "</LogLevel>")
+                    oNodeStr.AppendLine("<ReqPullTimeout>" & CTMsgWorker.Constants.DEFAULTREQPULLTIMEOUT & "</ReqPullTimeout>")
+                    oNodeStr.AppendLine("<RespPushTimeout>" & CTMsgWorker.Constants.DEFAULTRESPPUSHTIMEOUT & "</RespPushTimeout>")
                     oNodeStr.AppendLine("<Username>obvezo</Username>")
                     oNodeStr.AppendLine("<Password>YOUR_PASSWORD</Password>")
                     oNodeStr.AppendLine("<AlertEmail></AlertEmail>")
-                    oNodeStr.AppendLine("<PeerFileRetentionDays>" & 5 & "</PeerFileRetentionDays>")
-                    oNodeStr.AppendLine("<LocalFileRetentionDays>" & 5 & "</LocalFileRetentionDays>")
+                    oNodeStr.AppendLine("<PeerFileRetentionDays>" & CTMsgWorker.Constants.DEFAULTPEERRETDAYS & "</PeerFileRetentionDays>")
+                    oNodeStr.AppendLine("<LocalFileRetentionDays>" & CTMsgWorker.Constants.DEFAULTLOCALRETDAYS & "</LocalFileRetentionDays>")
                     oNodeStr.AppendLine("</" & txtWebName.Text.Trim & ">")
 
                     sCurrStep = "Parsing XML for new XML node"

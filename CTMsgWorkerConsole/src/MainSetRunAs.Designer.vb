@@ -30,7 +30,7 @@ Partial Class MainSetRunAs
         Me.txtDomain = New System.Windows.Forms.TextBox
         Me.lblPassword2 = New System.Windows.Forms.Label
         Me.txtPassword2 = New System.Windows.Forms.TextBox
-        Me.Label2 = New System.Windows.Forms.Label
+        Me.lblPassword = New System.Windows.Forms.Label
         Me.txtPassword = New System.Windows.Forms.TextBox
         Me.SuspendLayout()
         '
@@ -124,14 +124,14 @@ Partial Class MainSetRunAs
         Me.txtPassword2.Size = New System.Drawing.Size(184, 20)
         Me.txtPassword2.TabIndex = 6
         '
-        'Label2
+        'lblPassword
         '
-        Me.Label2.AutoSize = True
-        Me.Label2.Location = New System.Drawing.Point(38, 123)
-        Me.Label2.Name = "Label2"
-        Me.Label2.Size = New System.Drawing.Size(56, 13)
-        Me.Label2.TabIndex = 15
-        Me.Label2.Text = "Password:"
+        Me.lblPassword.AutoSize = True
+        Me.lblPassword.Location = New System.Drawing.Point(38, 123)
+        Me.lblPassword.Name = "lblPassword"
+        Me.lblPassword.Size = New System.Drawing.Size(56, 13)
+        Me.lblPassword.TabIndex = 15
+        Me.lblPassword.Text = "Password:"
         '
         'txtPassword
         '
@@ -148,7 +148,7 @@ Partial Class MainSetRunAs
         Me.ClientSize = New System.Drawing.Size(400, 371)
         Me.Controls.Add(Me.lblPassword2)
         Me.Controls.Add(Me.txtPassword2)
-        Me.Controls.Add(Me.Label2)
+        Me.Controls.Add(Me.lblPassword)
         Me.Controls.Add(Me.txtPassword)
         Me.Controls.Add(Me.txtOutput)
         Me.Controls.Add(Me.btnSetUser)
@@ -175,7 +175,7 @@ Partial Class MainSetRunAs
     Friend WithEvents txtDomain As System.Windows.Forms.TextBox
     Friend WithEvents lblPassword2 As System.Windows.Forms.Label
     Friend WithEvents txtPassword2 As System.Windows.Forms.TextBox
-    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents lblPassword As System.Windows.Forms.Label
     Friend WithEvents txtPassword As System.Windows.Forms.TextBox
 
 End Class

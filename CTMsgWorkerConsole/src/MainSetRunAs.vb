@@ -64,7 +64,7 @@ Public Class MainSetRunAs
     End Sub
 
     ''' <summary>
-    ''' UserFlag always holds the step being attempted, so an error message names where it stopped.
+    ''' CurrentStep always holds the step being attempted, so an error message names where it stopped.
     ''' </summary>
     Private Sub btnSetUser_Click(ByVal sender As Object, ByVal e As EventArgs) _
         Handles btnSetUser.Click
@@ -73,7 +73,7 @@ Public Class MainSetRunAs
         ' on with the process.  This will allow a user to interpret the 
         ' aftermath of a failed process.
 
-        Dim UserFlag As String = String.Empty
+        Dim CurrentStep As String = String.Empty
 
         Try
 
@@ -91,7 +91,7 @@ Public Class MainSetRunAs
 
             If dr = Windows.Forms.DialogResult.No Then Exit Sub
 
-            UserFlag = "Making sure password fields match each other"
+            CurrentStep = "Making sure password fields match each other"
 
             '* initialize some variables for use throughout
             Dim Domain As String = txtDomain.Text.Trim
@@ -130,12 +130,12 @@ Public Class MainSetRunAs
                 Dim BuiltInAdmins As String = String.Empty
                 Dim AdminsGrp As String = String.Empty
 
-                UserFlag = "Getting Actors group name from registry"
+                CurrentStep = "Getting Actors group name from registry"
                 ActorsGrp = GetCTSIPCActorsGroup(ErrMsg)
                 If ActorsGrp.Length = 0 Or ErrMsg.Length > 0 Then _
                     Throw New Exception("Unable to obtain group name from registry; " & ErrMsg)
 
-                UserFlag = "Getting Client Users group name from registry"
+                CurrentStep = "Getting Client Users group name from registry"
                 CliUsersGrp = GetCTSIPCCliUsersGroup(ErrMsg)
                 If CliUsersGrp.Length = 0 Or ErrMsg.Length > 0 Then _
                     Throw New Exception("Unable to obtain group name from registry; " & ErrMsg)
@@ -147,7 +147,7 @@ Public Class MainSetRunAs
                 '   However, it looks like it is always "BUILTIN" for the domain name
                 '   regardless of language.
 
-                UserFlag = "Getting the localized name of the BUILTIN\Administrators group"
+                CurrentStep = "Getting the localized name of the BUILTIN\Administrators group"
                 Dim OK As Boolean = _
                     GetAdminsGrpName(BuiltInAdmins, AdminsGrp, ErrMsg)
 
@@ -163,8 +163,8 @@ Public Class MainSetRunAs
                 ' Only a new local user is created here; an existing user must already exist under
                 ' Domain.
                 If rbNewLocalUser.Checked = True Then
-                    UserFlag = "Creating local user " & User
-                    txtOutput.Text = txtOutput.Text & UserFlag & vbCrLf
+                    CurrentStep = "Creating local user " & User
+                    txtOutput.Text = txtOutput.Text & CurrentStep & vbCrLf
 
                     ' A throw skips every later step, and nothing done so far is undone.
                     If CreateLocalUser(User, Pwd1, LogEntry, ErrMsg) = False Then
@@ -172,8 +172,8 @@ Public Class MainSetRunAs
                     End If
                 End If
 
-                UserFlag = "Adding user " & User & " to the " & CliUsersGrp & " group"
-                txtOutput.Text = txtOutput.Text & UserFlag & vbCrLf
+                CurrentStep = "Adding user " & User & " to the " & CliUsersGrp & " group"
+                txtOutput.Text = txtOutput.Text & CurrentStep & vbCrLf
 
                 ' Groups are added in order: client users, Actors, then local admins.
                 If AddUserToGroup(Domain, User, CliUsersGrp, LogEntry, ErrMsg) _
@@ -191,8 +191,8 @@ Public Class MainSetRunAs
                 '   here for now
 
 
-                UserFlag = "Adding user " & User & " to the " & ActorsGrp & " group"
-                txtOutput.Text = txtOutput.Text & UserFlag & vbCrLf
+                CurrentStep = "Adding user " & User & " to the " & ActorsGrp & " group"
+                txtOutput.Text = txtOutput.Text & CurrentStep & vbCrLf
 
                 If AddUserToGroup(Domain, User, ActorsGrp, LogEntry, ErrMsg) _
                     = False Then
@@ -202,8 +202,8 @@ Public Class MainSetRunAs
                 '*  adding user to the BuiltInAdmins\Administrators group.
                 '   allows user to manage and configure server
 
-                UserFlag = "Adding user " & User & " to the local admins group"
-                txtOutput.Text = txtOutput.Text & UserFlag & vbCrLf
+                CurrentStep = "Adding user " & User & " to the local admins group"
+                txtOutput.Text = txtOutput.Text & CurrentStep & vbCrLf
 
                 If AddUserToGroup(Domain, User, AdminsGrp, LogEntry, ErrMsg) _
                     = False Then
@@ -212,8 +212,8 @@ Public Class MainSetRunAs
 
                 '* grant the Logon As Service privilege to the user 
 
-                UserFlag = "Granting the Logon As Service right to user " & User
-                txtOutput.Text = txtOutput.Text & UserFlag & vbCrLf
+                CurrentStep = "Granting the Logon As Service right to user " & User
+                txtOutput.Text = txtOutput.Text & CurrentStep & vbCrLf
 
                 ' Without this right the service can't start under the chosen account.
                 If GrantLogonAsService(Domain, User, ErrMsg) = False Then
@@ -222,12 +222,12 @@ Public Class MainSetRunAs
 
                 '* set the WelnoRexPHP service identity to the user    
 
-                UserFlag = "Setting user " & User & " as the service identity"
-                txtOutput.Text = txtOutput.Text & UserFlag & vbCrLf
+                CurrentStep = "Setting user " & User & " as the service identity"
+                txtOutput.Text = txtOutput.Text & CurrentStep & vbCrLf
 
                 ' 1) get the dir structure where we located the cscript code
 
-                UserFlag = "Getting the service directory"
+                CurrentStep = "Getting the service directory"
                 ' A blank home stops here with the lookup's error.
                 Dim CTMPHome As String = GetCTMPHome(ErrMsg)
                 CTMPHome = CTMPHome.Trim
@@ -240,7 +240,7 @@ Public Class MainSetRunAs
 
                 ' 2) get path to cscript.exe
 
-                UserFlag = "Getting path to cscript.exe"
+                CurrentStep = "Getting path to cscript.exe"
                 Dim Exe As String = GetCScriptEXEPath(ErrMsg)
                 ' A Nothing result is treated like an empty one, so the next test covers both.
                 If Exe Is Nothing Then Exe = String.Empty
@@ -251,7 +251,7 @@ Public Class MainSetRunAs
 
                 '   run the cscript code by starting the new process, trap output.
 
-                UserFlag = "Starting new process to set service identity to user " & _
+                CurrentStep = "Starting new process to set service identity to user " & _
                     User & " via cscript.exe"
 
                 Dim psi As New System.Diagnostics.ProcessStartInfo
@@ -283,7 +283,7 @@ Public Class MainSetRunAs
 
             Catch ex As Exception
                 ' The error is shown, and then the completion note is still appended below.
-                MessageBox.Show(UserFlag & "; " & ex.Message())
+                MessageBox.Show(CurrentStep & "; " & ex.Message())
             Finally
                 ' Runs on success and failure, so the cursor always comes back.
                 Me.Cursor = Cursors.Default
@@ -294,7 +294,7 @@ Public Class MainSetRunAs
 
 
         Catch ex As Exception
-            MessageBox.Show(UserFlag & "; " & ex.Message())
+            MessageBox.Show(CurrentStep & "; " & ex.Message())
         End Try
 
     End Sub

@@ -28,10 +28,10 @@ Partial Class MsgWorkerGUI
         Dim lblPeerDays As System.Windows.Forms.Label
         Dim lblLocalDays As System.Windows.Forms.Label
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(MsgWorkerGUI))
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.btnStartWorker = New System.Windows.Forms.Button
         Me.btnMS1970 = New System.Windows.Forms.Button
         Me.txt1970 = New System.Windows.Forms.TextBox
-        Me.Button2 = New System.Windows.Forms.Button
+        Me.btnGetRemoteFile = New System.Windows.Forms.Button
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip
         Me.FileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.StartServiceToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
@@ -154,15 +154,15 @@ Partial Class MsgWorkerGUI
         lblLocalDays.TabIndex = 29
         lblLocalDays.Text = "Days"
         '
-        'Button1
+        'btnStartWorker
         '
-        Me.Button1.Location = New System.Drawing.Point(526, 326)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(75, 23)
-        Me.Button1.TabIndex = 1000
-        Me.Button1.Text = "Button1"
-        Me.Button1.UseVisualStyleBackColor = True
-        Me.Button1.Visible = False
+        Me.btnStartWorker.Location = New System.Drawing.Point(526, 326)
+        Me.btnStartWorker.Name = "btnStartWorker"
+        Me.btnStartWorker.Size = New System.Drawing.Size(75, 23)
+        Me.btnStartWorker.TabIndex = 1000
+        Me.btnStartWorker.Text = "Button1"
+        Me.btnStartWorker.UseVisualStyleBackColor = True
+        Me.btnStartWorker.Visible = False
         '
         'btnMS1970
         '
@@ -182,15 +182,15 @@ Partial Class MsgWorkerGUI
         Me.txt1970.TabIndex = 1003
         Me.txt1970.Visible = False
         '
-        'Button2
+        'btnGetRemoteFile
         '
-        Me.Button2.Location = New System.Drawing.Point(538, 368)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(75, 23)
-        Me.Button2.TabIndex = 1001
-        Me.Button2.Text = "Button2"
-        Me.Button2.UseVisualStyleBackColor = True
-        Me.Button2.Visible = False
+        Me.btnGetRemoteFile.Location = New System.Drawing.Point(538, 368)
+        Me.btnGetRemoteFile.Name = "btnGetRemoteFile"
+        Me.btnGetRemoteFile.Size = New System.Drawing.Size(75, 23)
+        Me.btnGetRemoteFile.TabIndex = 1001
+        Me.btnGetRemoteFile.Text = "Button2"
+        Me.btnGetRemoteFile.UseVisualStyleBackColor = True
+        Me.btnGetRemoteFile.Visible = False
         '
         'MenuStrip1
         '
@@ -495,10 +495,10 @@ Partial Class MsgWorkerGUI
         Me.Controls.Add(Me.txtBaseURL)
         Me.Controls.Add(Me.lblBaseURL)
         Me.Controls.Add(Me.gpWeb)
-        Me.Controls.Add(Me.Button2)
+        Me.Controls.Add(Me.btnGetRemoteFile)
         Me.Controls.Add(Me.txt1970)
         Me.Controls.Add(Me.btnMS1970)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.btnStartWorker)
         Me.Controls.Add(Me.MenuStrip1)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.MainMenuStrip = Me.MenuStrip1
@@ -517,10 +517,10 @@ Partial Class MsgWorkerGUI
         Me.PerformLayout()
 
     End Sub
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents btnStartWorker As System.Windows.Forms.Button
     Friend WithEvents btnMS1970 As System.Windows.Forms.Button
     Friend WithEvents txt1970 As System.Windows.Forms.TextBox
-    Friend WithEvents Button2 As System.Windows.Forms.Button
+    Friend WithEvents btnGetRemoteFile As System.Windows.Forms.Button
     Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
     Friend WithEvents FileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ExitToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem

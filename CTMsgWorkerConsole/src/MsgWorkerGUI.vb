@@ -124,7 +124,7 @@ Public Class MsgWorkerGUI
 
     End Sub
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub btnStartWorker_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStartWorker.Click
         moMsgWorker = New CTMsgWorker.MsgWorker
         moMsgWorker.StartProcessing()
     End Sub
@@ -135,7 +135,7 @@ Public Class MsgWorkerGUI
         Dim dt1970 As Date
 
         dtRefer = Now.ToUniversalTime
-        dt1970 = New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc).ToUniversalTime()
+        dt1970 = New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
         Dim lDiffMS As Double
         ' The result counts whole seconds times 1000, so it always ends in 000. For example, 90
         ' seconds gives 90000.
@@ -146,15 +146,8 @@ Public Class MsgWorkerGUI
 
     End Sub
 
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub btnGetRemoteFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnGetRemoteFile.Click
         Dim oClientUtility As New ClientUtility
-        Dim sMsg As String
-
-        Dim sDestFile As String = "d:\ora_registry_changes.bmp"
-        Dim sETag As String = ""
-        Dim sRespType As String
-        Dim sRetMsg As String = String.Empty
-
         Dim oRetVal As GetFileRetStruct
 
         oRetVal = oClientUtility.GetRemoteFile("Web1", "/foo/foo&bar.bmp")
@@ -164,10 +157,6 @@ Public Class MsgWorkerGUI
             oFS.Close()
             oFS.Dispose()
         End If
-
-        Dim n As Integer
-
-        n = 0
 
     End Sub
 
@@ -332,7 +321,7 @@ Public Class MsgWorkerGUI
             oInfo.FileName = "iexplore"
             oInfo.Arguments = "-new http://www.vendor.example/downloads/MsgPeerForPHPUsrGuide.pdf"
 
-            Dim p As Process = Process.Start(oInfo)
+            Process.Start(oInfo)
 
         Catch ex As Exception
             MessageBox.Show("Unable to start web browser to go to documentation web site; " & ex.Message)
@@ -347,7 +336,7 @@ Public Class MsgWorkerGUI
             oInfo.FileName = "iexplore"
             oInfo.Arguments = "-new http://www.vendor.example/All-Docs_ep_66.html"
 
-            Dim p As Process = Process.Start(oInfo)
+            Process.Start(oInfo)
 
         Catch ex As Exception
             MessageBox.Show("Unable to start web browser to go to documentation web site; " & ex.Message)
@@ -363,7 +352,7 @@ Public Class MsgWorkerGUI
             oInfo.FileName = "iexplore"
             oInfo.Arguments = "-new http://forums.vendor.example"
 
-            Dim p As Process = Process.Start(oInfo)
+            Process.Start(oInfo)
 
         Catch ex As Exception
             MessageBox.Show("Unable to start web browser to go to discussion forum web site; " & ex.Message)
@@ -593,7 +582,7 @@ Public Class MsgWorkerGUI
             bRetVal = False
         End If
 
-        Dim sPeerWebConfigFile As String
+        Dim sPeerWebConfigDir As String
         Dim sReadLine As String
         Dim sTargetUrl As String
         Dim sFileToPut As String
@@ -629,10 +618,10 @@ Public Class MsgWorkerGUI
 
             'Ensures the existence of a subdirectory named the same as the web in 
             'the Message Peer Services folder
-            sPeerWebConfigFile = msServiceDirectory & cbWeb.Text & "\PeerConfig"
-            If Not Directory.Exists(sPeerWebConfigFile) Then
-                sMsg = "Creating " & sPeerWebConfigFile & " directory"
-                Directory.CreateDirectory(sPeerWebConfigFile)
+            sPeerWebConfigDir = msServiceDirectory & cbWeb.Text & "\PeerConfig"
+            If Not Directory.Exists(sPeerWebConfigDir) Then
+                sMsg = "Creating " & sPeerWebConfigDir & " directory"
+                Directory.CreateDirectory(sPeerWebConfigDir)
             End If
 
             'Open source file for reading (e.g. d:\cts99dev\BaseRemoteFiles\CTMPConfig.php)
@@ -650,7 +639,7 @@ Public Class MsgWorkerGUI
 
             'Open destination file for creation and writing
             'ex: d:\cts99dev\CTPeer\Web1\PeerConfig\CTMPConfig.php
-            sFileToPut = sPeerWebConfigFile & "\CTMPConfig.php"
+            sFileToPut = sPeerWebConfigDir & "\CTMPConfig.php"
             sMsg = "Writing config settings to " & sFileToPut
             ' Append is False, so any earlier per-web config file is replaced.
             oSW = New StreamWriter(sFileToPut, False)
@@ -932,8 +921,8 @@ Public Class MsgWorkerGUI
         End Try
         ' The request pull timeout must be at least 20 seconds. The other three numbers only need
         ' to be nonzero. Alert email is not checked.
-        If iReqTo < 20 Then
-            sErr = sErr & "Please enter a request pull timeout greater than or equal to " & 20 & Chr(13) & Chr(10)
+        If iReqTo < CTMsgWorker.Constants.MINREQRETRTIMEOUTSECONDS Then
+            sErr = sErr & "Please enter a request pull timeout greater than or equal to " & CTMsgWorker.Constants.MINREQRETRTIMEOUTSECONDS & Chr(13) & Chr(10)
         End If
 
         Try
@@ -1036,11 +1025,11 @@ Public Class MsgWorkerGUI
                                     ' The value is clamped so that an empty selection is written
                                     ' as 1.
                                     iLogLevel = cbLogLevel.SelectedIndex + 1
-                                    If iLogLevel < 1 Then
-                                        iLogLevel = 1
+                                    If iLogLevel < CTMsgWorker.Constants.LogLevel.Errors Then
+                                        iLogLevel = CTMsgWorker.Constants.LogLevel.Errors
                                     End If
-                                    If iLogLevel > 4 Then
-                                        iLogLevel = 4
+                                    If iLogLevel > CTMsgWorker.Constants.LogLevel.DetailedDebug Then
+                                        iLogLevel = CTMsgWorker.Constants.LogLevel.DetailedDebug
                                     End If
                                     oWebNode.InnerText = iLogLevel
                                 ElseIf oWebNode.Name.ToUpper = "ReqPullTimeout".ToUpper Then
@@ -1052,10 +1041,9 @@ Public Class MsgWorkerGUI
                                     ' Values below 1 are written as 60, the same default used when
                                     ' loading, so the file never holds a zero timeout.
                                     If iReqTo < 1 Then
-                                        iReqTo = 60
+                                        iReqTo = CTMsgWorker.Constants.DEFAULTREQPULLTIMEOUT
                                         oWebNode.InnerText = CStr(iReqTo)
                                     Else
-                                        iReqTo = iReqTo
                                         oWebNode.InnerText = CStr(iReqTo)
                                     End If
                                 ElseIf oWebNode.Name.ToUpper = "RespPushTimeout".ToUpper Then
@@ -1065,10 +1053,9 @@ Public Class MsgWorkerGUI
                                     Catch ex As Exception
                                     End Try
                                     If iRespTo < 1 Then
-                                        iRespTo = 60
+                                        iRespTo = CTMsgWorker.Constants.DEFAULTRESPPUSHTIMEOUT
                                         oWebNode.InnerText = CStr(iRespTo)
                                     Else
-                                        iRespTo = iRespTo
                                         oWebNode.InnerText = CStr(iRespTo)
                                     End If
                                 ElseIf oWebNode.Name.ToUpper = "Username".ToUpper Then
@@ -1086,7 +1073,7 @@ Public Class MsgWorkerGUI
                                     ' Values below 1 are written as 5 days, matching the default
                                     ' used when loading.
                                     If iFileRetention < 1 Then
-                                        oWebNode.InnerText = CStr(5)
+                                        oWebNode.InnerText = CStr(CTMsgWorker.Constants.DEFAULTPEERRETDAYS)
                                     Else
                                         oWebNode.InnerText = iFileRetention
                                     End If
@@ -1097,7 +1084,7 @@ Public Class MsgWorkerGUI
                                     Catch ex As Exception
                                     End Try
                                     If iFileRetention < 1 Then
-                                        oWebNode.InnerText = CStr(5)
+                                        oWebNode.InnerText = CStr(CTMsgWorker.Constants.DEFAULTLOCALRETDAYS)
                                     Else
                                         oWebNode.InnerText = iFileRetention
                                     End If
@@ -1136,7 +1123,7 @@ Public Class MsgWorkerGUI
         Dim i As Integer
         Dim iNode As Integer
         Dim iFileRetention As Integer
-        Dim iTTL As Integer
+        Dim iLogLevel As Integer
         Dim iReqTo As Integer
         Dim iRespTo As Integer
 
@@ -1177,18 +1164,18 @@ Public Class MsgWorkerGUI
                                     ' index 0..3. A missing, unparsable or out-of-range value
                                     ' falls back to 1 or 4, so "Errors" or "Verbose" gets selected
                                     ' instead of failing.
-                                    iTTL = 1
+                                    iLogLevel = CTMsgWorker.Constants.LogLevel.Errors
                                     Try
-                                        iTTL = Convert.ToInt32(oWebNode.InnerText.Trim)
+                                        iLogLevel = Convert.ToInt32(oWebNode.InnerText.Trim)
                                     Catch ex As Exception
                                     End Try
-                                    If iTTL < 1 Then
-                                        iTTL = 1
+                                    If iLogLevel < CTMsgWorker.Constants.LogLevel.Errors Then
+                                        iLogLevel = CTMsgWorker.Constants.LogLevel.Errors
                                     End If
-                                    If iTTL > 4 Then
-                                        iTTL = 4
+                                    If iLogLevel > CTMsgWorker.Constants.LogLevel.DetailedDebug Then
+                                        iLogLevel = CTMsgWorker.Constants.LogLevel.DetailedDebug
                                     End If
-                                    Me.cbLogLevel.SelectedIndex = iTTL - 1
+                                    Me.cbLogLevel.SelectedIndex = iLogLevel - 1
                                 ElseIf oWebNode.Name.ToUpper = "ReqPullTimeout".ToUpper Then
                                     iReqTo = 0
                                     Try
@@ -1198,9 +1185,7 @@ Public Class MsgWorkerGUI
                                     ' A stored timeout that is unparsable or below 1 is shown as
                                     ' 60 seconds, the same default SaveWeb writes.
                                     If iReqTo < 1 Then
-                                        iReqTo = 60
-                                    Else
-                                        iReqTo = iReqTo
+                                        iReqTo = CTMsgWorker.Constants.DEFAULTREQPULLTIMEOUT
                                     End If
                                     Me.nmReqPullTimeout.Value = iReqTo
                                 ElseIf oWebNode.Name.ToUpper = "RespPushTimeout".ToUpper Then
@@ -1210,9 +1195,7 @@ Public Class MsgWorkerGUI
                                     Catch ex As Exception
                                     End Try
                                     If iRespTo < 1 Then
-                                        iRespTo = 60
-                                    Else
-                                        iRespTo = iRespTo
+                                        iRespTo = CTMsgWorker.Constants.DEFAULTRESPPUSHTIMEOUT
                                     End If
                                     Me.nmRespPushTimeout.Value = iRespTo
                                 ElseIf oWebNode.Name.ToUpper = "Username".ToUpper Then
@@ -1230,7 +1213,7 @@ Public Class MsgWorkerGUI
                                     ' A retention below 1 day or unparsable is shown as 5,
                                     ' matching the default SaveWeb writes.
                                     If iFileRetention < 1 Then
-                                        iFileRetention = 5
+                                        iFileRetention = CTMsgWorker.Constants.DEFAULTPEERRETDAYS
                                     End If
                                     Me.nmPeerFileRetention.Value = iFileRetention
                                 ElseIf oWebNode.Name.ToUpper = "LocalFileRetentionDays".ToUpper Then
@@ -1240,7 +1223,7 @@ Public Class MsgWorkerGUI
                                     Catch ex As Exception
                                     End Try
                                     If iFileRetention < 1 Then
-                                        iFileRetention = 5
+                                        iFileRetention = CTMsgWorker.Constants.DEFAULTLOCALRETDAYS
                                     End If
                                     Me.nmLocalFileRetention.Value = iFileRetention
                                 End If

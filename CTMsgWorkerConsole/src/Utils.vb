@@ -131,7 +131,7 @@ Public Class Utils
 
         Dim bPolicyOpened As Boolean
         Dim bOpenRequested As Boolean
-        Dim bAccountNameLookupss As Boolean
+        Dim bAccountNameFound As Boolean
         Dim bAddRequested As Boolean
         Dim bRetVal As Boolean
         Dim oLUStr As LSA_UNICODE_STRING
@@ -150,8 +150,8 @@ Public Class Utils
 
         Try
 
-            Dim sAcctName As String = String.Empty
-            Dim oByteBuffer As IntPtr = IntPtr.Zero
+            Dim sLookupErrors As String = String.Empty
+            Dim ipAddRightsStatus As IntPtr = IntPtr.Zero
 
             sOpName = "Obtaining policy handle on local machine"
 
@@ -176,12 +176,12 @@ Public Class Utils
             'get what we need for the account add function
             sOpName = "Looking up account name SID for designated user"
 
-            bAccountNameLookupss = MngdLookupAccountName(sSysName, sUser, oSid, sAcctName)
+            bAccountNameFound = MngdLookupAccountName(sSysName, sUser, oSid, sLookupErrors)
 
-            If Not bAccountNameLookupss Then
+            If Not bAccountNameFound Then
 
                 'toss everything and go home bustin' out all over
-                Throw New Exception(sAcctName)
+                Throw New Exception(sLookupErrors)
 
             End If
 
@@ -189,17 +189,15 @@ Public Class Utils
 
             'setup the rights structure...it is typed as logon-as-service in the caller's signature
             sOpName = "Granting Logon As Service right to the designated user"
-            oRights = New LSA_UNICODE_STRING
-
             ' "SeServiceLogonRight" is the Windows name of the log on as a service right.
             oRights = LSAUnicodeStrFromStr("SeServiceLogonRight")
 
             bAddRequested = True
 
-            oByteBuffer = CType(LsaAddAccountRights(ipPolicyHandle, oSid, oRights, 1), IntPtr)
+            ipAddRightsStatus = CType(LsaAddAccountRights(ipPolicyHandle, oSid, oRights, 1), IntPtr)
 
             ' A Win32 code of 0 means the right was added.
-            lRetVal = LsaNtStatusToWinError(oByteBuffer)
+            lRetVal = LsaNtStatusToWinError(ipAddRightsStatus)
 
             If lRetVal = 0 Then
 
@@ -461,7 +459,7 @@ Class WebUtils
         'direct def. of the timeout; makes sense "cuz we are pushing into file
         Dim iTimeOut As Integer = (3 * 60) * 1000
         Dim bRetVal As Boolean
-        Dim iGetOut As IO.FileStream
+        Dim oFileStream As IO.FileStream
         Dim oPostStream As IO.Stream
         Dim oResp As System.Net.HttpWebResponse
         Dim oStrm As IO.StreamReader
@@ -480,23 +478,23 @@ Class WebUtils
 
                 'no file to read; just the header goes over
                 abBytesOut = GetInstallFileHeaderBytes("VALIDATION", 0)
-                iPostBytesLngth = 255
+                iPostBytesLngth = CTMsgWorker.Constants.FILEHDRLENGTH
 
             Else
 
                 sOpName = "Reading file " & sFileName
 
                 'various prep work; get a byte array to read into and size of inbound file--define/declare total size of posted bytes
-                iGetOut = New IO.FileStream(sFileName, IO.FileMode.Open, IO.FileAccess.Read)
-                iFileLength = Convert.ToInt32(iGetOut.Length)
+                oFileStream = New IO.FileStream(sFileName, IO.FileMode.Open, IO.FileAccess.Read)
+                iFileLength = Convert.ToInt32(oFileStream.Length)
                 abBytesOut = GetInstallFileHeaderBytes(sFileName, iFileLength)
                 ' File data lands right after the 255-byte header. For a 1000-byte file the header
                 ' fills 0..254 and the file fills 255..1254.
-                iGetOut.Read(abBytesOut, 255, iFileLength)
-                iGetOut.Close()
+                oFileStream.Read(abBytesOut, CTMsgWorker.Constants.FILEHDRLENGTH, iFileLength)
+                oFileStream.Close()
 
                 'total data length; just the buffer and the length of the actual file
-                iPostBytesLngth = iFileLength + 255
+                iPostBytesLngth = iFileLength + CTMsgWorker.Constants.FILEHDRLENGTH
 
             End If
 
@@ -571,7 +569,7 @@ Class WebUtils
             sErrors = sOpName & "; " & oEx.Message
 
             'clean up
-            If Not iGetOut Is Nothing Then iGetOut.Close()
+            If Not oFileStream Is Nothing Then oFileStream.Close()
             If Not oPostStream Is Nothing Then
 
                 Try
@@ -628,7 +626,7 @@ Class WebUtils
 
         'redim the return val--we do this because 'way back when everything is a byte; doing it this way makes the
         'global constants in the msg pump work
-        ReDim abRetVal(iFileLength + 255)
+        ReDim abRetVal(iFileLength + CTMsgWorker.Constants.FILEHDRLENGTH)
 
         'pack in the xml over to the control length characters
         cBlank = oXml.InnerXml.ToCharArray
@@ -636,13 +634,13 @@ Class WebUtils
 
         ' Convert.ToByte on a Char throws OverflowException above U+00FF, so a file name with such
         ' characters fails here and the push reports the error.
-        bBlank = CType(Convert.ToByte(sBlank.ToCharArray()(0)), Byte)
+        bBlank = Convert.ToByte(sBlank.ToCharArray()(0))
 
         ' Only the first 255 bytes form the header; the XML is padded with spaces, and XML longer
         ' than 255 characters is cut off. File bytes follow from offset 255.
-        For iNdx = 0 To 255 - 1
+        For iNdx = 0 To CTMsgWorker.Constants.FILEHDRLENGTH - 1
             If iNdx < cBlank.Length Then
-                abRetVal(iNdx) = CType(Convert.ToByte(cBlank(iNdx)), Byte)
+                abRetVal(iNdx) = Convert.ToByte(cBlank(iNdx))
             Else
                 abRetVal(iNdx) = bBlank
             End If
