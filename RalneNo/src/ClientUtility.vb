@@ -37,11 +37,11 @@ Public Class ClientUtility
             ' An empty remote name is allowed and passed on unchanged.
             If (sRemoteFileName Is Nothing) Then sRemoteFileName = String.Empty
 
-            Dim nc As WebClientUtility
+            Dim oWebClientUtility As WebClientUtility
             Dim sErr As String = String.Empty
-            nc = New WebClientUtility()
+            oWebClientUtility = New WebClientUtility()
 
-            If (nc.PushFile(sWeb, sLocalFilePathAndName, sRemoteFileName, Me.Timeout, sErr)) Then
+            If (oWebClientUtility.PushFile(sWeb, sLocalFilePathAndName, sRemoteFileName, Me.Timeout, sErr)) Then
                 ' ReturnValue and RemoteFileName are set only when PushFile succeeds. Otherwise
                 ' ReturnValue stays False.
                 ret.SetReturnVal(True)
@@ -50,7 +50,7 @@ Public Class ClientUtility
                 ret.SetErrors(sErr)
             End If
 
-            nc.Dispose()
+            oWebClientUtility.Dispose()
 
         Catch ex As Exception
             ret.SetErrors(ex.Message)
@@ -66,28 +66,28 @@ Public Class ClientUtility
                                       ByVal sStartDir As String) As ListFilesRetStruct
 
         Dim ret As New ListFilesRetStruct
-        Dim nc As New WebClientUtility()
+        Dim oWebClientUtility As New WebClientUtility()
         Try
             Dim sErr As String = String.Empty
 
-            Dim fl As New ArrayList
-            Dim dl As New ArrayList
+            Dim oFilesAL As New ArrayList
+            Dim oDirsAL As New ArrayList
 
             If (sWeb Is Nothing) Then sWeb = String.Empty
             sWeb = sWeb.Trim()
             If (sWeb.Length = 0) Then Throw New Exception("Web name cannot be blank")
             If (sStartDir Is Nothing) Then sStartDir = String.Empty
 
-            nc.GetRemoteFileList(sWeb, sStartDir, Me.Timeout, fl, dl, sErr)
+            oWebClientUtility.GetRemoteFileList(sWeb, sStartDir, Me.Timeout, oFilesAL, oDirsAL, sErr)
             ' Both lists and the error are stored even when sErr is set, so partial lists may come
             ' back with an error.
-            ret.SetDirectoryNames(dl)
-            ret.SetFileNames(fl)
+            ret.SetDirectoryNames(oDirsAL)
+            ret.SetFileNames(oFilesAL)
             ret.SetErrors(sErr)
 
-            nc.Dispose()
+            oWebClientUtility.Dispose()
         Catch ex As Exception
-            nc.Dispose()
+            oWebClientUtility.Dispose()
             ret.SetErrors(ex.Message)
         End Try
 
@@ -97,12 +97,12 @@ Public Class ClientUtility
     Public Function GetRemoteFile(ByVal sWeb As String, ByVal sPathAndFile As String) As GetFileRetStruct
 
         Dim ret As New GetFileRetStruct
-        Dim nc As New WebClientUtility()
+        Dim oWebClientUtility As New WebClientUtility()
         Try
             Dim sErr As String = String.Empty
             ' Set before validation so an early failure still returns an empty FileBytes.
-            Dim bo As Byte() = New Byte() {}
-            ret.SetFileBytes(bo)
+            Dim bFileBytes As Byte() = New Byte() {}
+            ret.SetFileBytes(bFileBytes)
 
             If (sWeb Is Nothing) Then sWeb = String.Empty
             sWeb = sWeb.Trim()
@@ -112,14 +112,14 @@ Public Class ClientUtility
             ' trimmed, so a value of only spaces passes.
             If (sPathAndFile.Length = 0) Then Throw New Exception("File name cannot be blank")
 
-            nc.GetRemoteFileBytes(sWeb, sPathAndFile, Me.Timeout, bo, sErr)
+            oWebClientUtility.GetRemoteFileBytes(sWeb, sPathAndFile, Me.Timeout, bFileBytes, sErr)
 
-            ret.SetFileBytes(bo)
+            ret.SetFileBytes(bFileBytes)
             ret.SetErrors(sErr)
 
-            nc.Dispose()
+            oWebClientUtility.Dispose()
         Catch ex As Exception
-            nc.Dispose()
+            oWebClientUtility.Dispose()
             ret.SetErrors(ex.Message)
         End Try
 

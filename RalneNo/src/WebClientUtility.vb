@@ -85,7 +85,7 @@ Friend Class WebClientUtility
         Dim sLastAction As String = String.Empty
         Dim msg As String
         Dim msgBytes() As Byte
-        Dim sConfigValue As String
+        Dim sBaseURL As String
         Dim sUserName As String
         Dim sPassword As String
         Dim sUploadDirName As String
@@ -94,7 +94,7 @@ Friend Class WebClientUtility
         Try
             sUserName = String.Empty
             sPassword = String.Empty
-            sConfigValue = String.Empty
+            sBaseURL = String.Empty
             sResult = String.Empty
             msg = String.Empty
             sRemoteURL = String.Empty
@@ -112,7 +112,7 @@ Friend Class WebClientUtility
                 sRemoteFileName = sRemoteFileName.Trim
             End If
             sLastAction = "Reading config settings for web " & sWeb
-            If Not GetSettingsFromConfig(sWeb, sConfigValue, sUserName, sPassword, msg) Then
+            If Not GetSettingsFromConfig(sWeb, sBaseURL, sUserName, sPassword, msg) Then
                 Throw New System.Exception(msg)
             End If
             sLastAction = "Reading setting for name of peer upload directory"
@@ -147,8 +147,8 @@ Friend Class WebClientUtility
             iPostDataLen = iFileLen + FILEHDRLENGTH
             sLastAction = "Pushing file contents to remote peer"
             ' Post page to web
-            If Not sConfigValue.EndsWith("/") Then sConfigValue &= "/"
-            sRemoteURL = sConfigValue & ACCEPTFILEPAGE
+            If Not sBaseURL.EndsWith("/") Then sBaseURL &= "/"
+            sRemoteURL = sBaseURL & ACCEPTFILEPAGE
             Dim oReq As HttpWebRequest = DirectCast(WebRequest.Create(sRemoteURL), HttpWebRequest)
             ' Each call opens its own connection, which is closed after the reply.
             oReq.KeepAlive = False
@@ -234,7 +234,7 @@ Friend Class WebClientUtility
         Try
             Dim msgBytes() As Byte
             Dim sMsg As String = String.Empty
-            Dim sConfigValue As String = String.Empty
+            Dim sBaseURL As String = String.Empty
             Dim sUserName As String = String.Empty
             Dim sPassword As String = String.Empty
             Dim sResult As String = String.Empty
@@ -259,7 +259,7 @@ Friend Class WebClientUtility
             If oFilesAL Is Nothing Then oFilesAL = New ArrayList
             If oDirsAL Is Nothing Then oDirsAL = New ArrayList
             sLastAction = "Reading config settings for web " & sWeb
-            If Not GetSettingsFromConfig(sWeb, sConfigValue, sUserName, sPassword, sMsg) Then
+            If Not GetSettingsFromConfig(sWeb, sBaseURL, sUserName, sPassword, sMsg) Then
                 Throw New System.Exception(sMsg)
             End If
             sLastAction = "Reading setting for name of peer upload directory"
@@ -290,8 +290,8 @@ Friend Class WebClientUtility
             ' contains '<' and '>', and possibly '&' or '='.
             sLFilesXML = LISTFILESFORMFIELDNAME & "=" & UrlEncode(oXMLDoc.InnerXml)
             ' Post page to web
-            If Not sConfigValue.EndsWith("/") Then sConfigValue &= "/"
-            sRemoteURL = sConfigValue & LISTFILESPAGE
+            If Not sBaseURL.EndsWith("/") Then sBaseURL &= "/"
+            sRemoteURL = sBaseURL & LISTFILESPAGE
             sLastAction = "Converting POST data to bytes"
             msgBytes = System.Text.Encoding.UTF8.GetBytes(sLFilesXML)
             sLastAction = "Instantiating HttpWebRequest"
@@ -392,7 +392,7 @@ Friend Class WebClientUtility
 
         Dim bReturn As Boolean
         Dim oMemStream As MemoryStream = Nothing
-        Dim oFileStream As Stream = Nothing
+        Dim oNewStream As Stream = Nothing
         Dim oResponse As HttpWebResponse = Nothing
         Dim oReader As StreamReader = Nothing
         Dim sLastAction As String = String.Empty
@@ -407,10 +407,9 @@ Friend Class WebClientUtility
             Dim oRespStream As Stream
             Dim oXMLDoc As XmlDocument
             Dim sMsg As String = String.Empty
-            Dim sConfigValue As String = String.Empty
+            Dim sBaseURL As String = String.Empty
             Dim sUserName As String = String.Empty
             Dim sPassword As String = String.Empty
-            Dim sUploadDir As String = String.Empty
             Dim sRemoteURL As String = String.Empty
             Dim sUploadDirName As String = String.Empty
             Dim sGetFileXML As String = String.Empty
@@ -431,7 +430,7 @@ Friend Class WebClientUtility
                 Throw New System.Exception("File name cannot be blank")
             End If
             sLastAction = "Reading config settings for web " & sWeb
-            If Not GetSettingsFromConfig(sWeb, sConfigValue, sUserName, sPassword, sMsg) Then
+            If Not GetSettingsFromConfig(sWeb, sBaseURL, sUserName, sPassword, sMsg) Then
                 Throw New System.Exception(sMsg)
             End If
             sLastAction = "Reading setting for name of peer upload directory"
@@ -458,8 +457,8 @@ Friend Class WebClientUtility
             sGetFileXML = GETFILEFORMFIELDNAME & "=" & UrlEncode(oXMLDoc.InnerXml)
 
             ' Post page to web
-            If Not sConfigValue.EndsWith("/") Then sConfigValue &= "/"
-            sRemoteURL = sConfigValue & GETFILEPAGE
+            If Not sBaseURL.EndsWith("/") Then sBaseURL &= "/"
+            sRemoteURL = sBaseURL & GETFILEPAGE
             sLastAction = "Converting POST data to bytes"
             msgBytes = System.Text.Encoding.UTF8.GetBytes(sGetFileXML)
             sLastAction = "Instantiating HttpWebRequest"
@@ -470,10 +469,10 @@ Friend Class WebClientUtility
             oReq.ContentLength = msgBytes.Length
             oReq.ContentType = "application/x-www-form-urlencoded"
             sLastAction = "Getting handle to request stream"
-            oFileStream = oReq.GetRequestStream()
+            oNewStream = oReq.GetRequestStream()
             sLastAction = "Posting form data"
-            oFileStream.Write(msgBytes, 0, msgBytes.Length)
-            oFileStream.Close()
+            oNewStream.Write(msgBytes, 0, msgBytes.Length)
+            oNewStream.Close()
             ' Read response from remote web site
             sLastAction = "Reading web method response"
             oResponse = DirectCast(oReq.GetResponse(), HttpWebResponse)
@@ -530,9 +529,9 @@ Friend Class WebClientUtility
             bReturn = Not bXMLDocReceived
         Catch ex As System.Exception
             sErrors = sLastAction & "; " & ex.Message
-            If Not oFileStream Is Nothing Then
+            If Not oNewStream Is Nothing Then
                 Try
-                    oFileStream.Close()
+                    oNewStream.Close()
                 Catch ex2 As Exception
                 End Try
             End If
@@ -662,7 +661,7 @@ Friend Class WebClientUtility
         Try
             Dim oWebSitesNode, oThisSiteNode As XmlNode
             Dim iSScount, iSSRecCount As Integer
-            Dim sTVal As String = String.Empty
+            Dim sHomeErrors As String = String.Empty
             Dim sWorkDir As String = String.Empty
             Dim sConfigFileName As String = String.Empty
             Dim oXMLDoc As New XmlDocument
@@ -673,8 +672,8 @@ Friend Class WebClientUtility
             sLastAction = "Reading registry for base settings"
             ' Errors from the registry read are discarded here. An empty home becomes "\" below,
             ' so the failure surfaces as the config file load error.
-            sWorkDir = GetCTMPHome(sTVal)
-            sTVal = String.Empty
+            sWorkDir = GetCTMPHome(sHomeErrors)
+            sHomeErrors = String.Empty
             sLastAction = "Determining service directory name"
             sWorkDir = sWorkDir.Trim
             If Not sWorkDir.EndsWith("\") Then sWorkDir = sWorkDir & "\"
@@ -732,20 +731,20 @@ Friend Class WebClientUtility
     ''' Reads the upload directory name from the home directory's sWeb\PeerConfig\CTMPConfig.php.
     ''' </summary>
     Private Function GetUploadDirectoryName(ByVal sWeb As String, ByRef sErrors As String) As String
-        Dim bReaderOpen, bReaderDisposed As Boolean
+        Dim bReaderOpen, bReaderDisposePending As Boolean
         Dim oStrReader As StreamReader = Nothing
         Dim sLastAction As String = String.Empty
         ' Stays "uploads" when no line in the file matches.
         Dim sReturn As String = DEFAULTUPLOADDIRNAME
         Try
-            Dim sTVal As String = String.Empty
+            Dim sHomeErrors As String = String.Empty
             Dim sWorkDir As String = String.Empty
             Dim sConfigFileName As String = String.Empty
             Dim sDataLine As String = String.Empty
             Dim sLines() As String
             sLastAction = "Reading registry for base settings"
-            sWorkDir = GetCTMPHome(sTVal)
-            sTVal = String.Empty
+            sWorkDir = GetCTMPHome(sHomeErrors)
+            sHomeErrors = String.Empty
             sLastAction = "Determining service directory name"
             sWorkDir = sWorkDir.Trim
             If Not sWorkDir.EndsWith("\") Then sWorkDir = sWorkDir & "\"
@@ -758,7 +757,7 @@ Friend Class WebClientUtility
             sLastAction = "Reading base config settings from " & sConfigFileName
             oStrReader = New StreamReader(sConfigFileName)
             ' These flags tell the catch block whether Close and Dispose are still owed.
-            bReaderOpen = True : bReaderDisposed = True
+            bReaderOpen = True : bReaderDisposePending = True
             Do Until oStrReader.EndOfStream
                 sDataLine = oStrReader.ReadLine
                 sDataLine = sDataLine.Trim
@@ -777,7 +776,7 @@ Friend Class WebClientUtility
                 End If
             Loop
             oStrReader.Close() : bReaderOpen = False
-            oStrReader.Dispose() : bReaderDisposed = False
+            oStrReader.Dispose() : bReaderDisposePending = False
             If sReturn.Length = 0 Then
                 sErrors = "No upload directory name setting appears to exist in the peer config file"
             End If
@@ -788,7 +787,7 @@ Friend Class WebClientUtility
                 If bReaderOpen Then
                     oStrReader.Close()
                 End If
-                If bReaderDisposed Then
+                If bReaderDisposePending Then
                     oStrReader.Dispose()
                 End If
             Catch ex2 As System.Exception
