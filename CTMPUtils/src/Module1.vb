@@ -18,10 +18,6 @@ Module Module1
 
         Try
             Dim sArgs() As String
-            Dim sAppID, sAppName As String
-
-            sAppID = String.Empty
-            sAppName = String.Empty
 
             sCurrentTask = "Obtaining command line arguments"
             sArgs = System.Environment.GetCommandLineArgs()
@@ -93,17 +89,17 @@ Module Module1
         Try
             Dim sCTMPDir As String
             Dim sCTSIPCDir As String
-            Dim sCTSIPCInst1Dir As String
+            Dim sCTSIPCInst1File As String
             Dim sCTSIPCInst2LibDir As String
-            Dim sCTSIPCInst2Dir As String
-            Dim sCTSIPCDevBinDir As String
+            Dim sCTSIPCInst2File As String
+            Dim sCTSIPCDevBinFile As String
             Dim sErrors As String = String.Empty
             Dim bRet As Boolean
             Dim sMsg As String
             Dim sSourceFilePath As String
 
             sMsg = String.Empty
-            sCTSIPCInst1Dir = String.Empty
+            sCTSIPCInst1File = String.Empty
             sSourceFilePath = String.Empty
 
             ' The relative name places the log in the current working directory, and any earlier
@@ -158,20 +154,20 @@ Module Module1
                 sCTSIPCDir += "\"
             End If
 
-            sCTSIPCInst1Dir = sCTSIPCDir & "Inst1\Routines\" & CLIUTILSDLLNAME
+            sCTSIPCInst1File = sCTSIPCDir & "Inst1\Routines\" & CLIUTILSDLLNAME
             sCTSIPCInst2LibDir = sCTSIPCDir & "Inst2\Routines"
-            sCTSIPCInst2Dir = sCTSIPCDir & "Inst2\Routines\" & CLIUTILSDLLNAME
-            sCTSIPCDevBinDir = sCTSIPCDir & "Development\Bin\" & CLIUTILSDLLNAME
+            sCTSIPCInst2File = sCTSIPCDir & "Inst2\Routines\" & CLIUTILSDLLNAME
+            sCTSIPCDevBinFile = sCTSIPCDir & "Development\Bin\" & CLIUTILSDLLNAME
 
             ' now save routines to SimpleIPC directories for consistency
-            sCurrentTask = "Copying " + sSourceFilePath + " to " + sCTSIPCInst1Dir
+            sCurrentTask = "Copying " + sSourceFilePath + " to " + sCTSIPCInst1File
             Console.WriteLine(sCurrentTask)
             oLog.WriteLine(sCurrentTask)
 
             ' Each copy overwrites an existing file and catches its own failure, so one failed
             ' copy never stops the remaining ones.
             Try
-                File.Copy(sSourceFilePath, sCTSIPCInst1Dir, True)
+                File.Copy(sSourceFilePath, sCTSIPCInst1File, True)
             Catch ex As Exception
                 sMsg = "Error copying file: " + ex.Message
                 Console.WriteLine(sMsg)
@@ -182,12 +178,12 @@ Module Module1
             ' Inst2 is optional: its copy is attempted only when its Routines folder exists, while
             ' the Inst1 and Development\Bin copies are always attempted.
             If Directory.Exists(sCTSIPCInst2LibDir) Then
-                sCurrentTask = "Copying " + sSourceFilePath + " to " + sCTSIPCInst2Dir
+                sCurrentTask = "Copying " + sSourceFilePath + " to " + sCTSIPCInst2File
                 Console.WriteLine(sCurrentTask)
                 oLog.WriteLine(sCurrentTask)
 
                 Try
-                    File.Copy(sSourceFilePath, sCTSIPCInst2Dir, True)
+                    File.Copy(sSourceFilePath, sCTSIPCInst2File, True)
                 Catch ex As Exception
                     sMsg = "Error copying file: " + ex.Message
                     Console.WriteLine(sMsg)
@@ -196,12 +192,12 @@ Module Module1
                 End Try
             End If
 
-            sCurrentTask = "Copying " + sSourceFilePath + " to " + sCTSIPCDevBinDir
+            sCurrentTask = "Copying " + sSourceFilePath + " to " + sCTSIPCDevBinFile
             Console.WriteLine(sCurrentTask)
             oLog.WriteLine(sCurrentTask)
 
             Try
-                File.Copy(sSourceFilePath, sCTSIPCDevBinDir, True)
+                File.Copy(sSourceFilePath, sCTSIPCDevBinFile, True)
             Catch ex As Exception
                 sMsg = "Error copying file: " + ex.Message
                 Console.WriteLine(sMsg)
@@ -240,25 +236,6 @@ Module Module1
         Dim sCurrentTask As String = String.Empty
 
         Try
-
-            Dim sErrors As String = String.Empty
-            Dim sWinBuiltinPrefix As String
-            Dim sAdminsUsersGroup As String
-            Dim arrayAuthUsers As ArrayList
-            Dim sAuthUsersGroup As String
-            Dim sCTMPDir As String = String.Empty
-            Dim sTempGroup As String = String.Empty
-
-            sWinBuiltinPrefix = "BUILTIN"
-
-            sAdminsUsersGroup = "Administrators"
-
-            arrayAuthUsers = New ArrayList
-
-            sCTMPDir = String.Empty
-
-            sAuthUsersGroup = String.Empty
-
 
             ' Uninstall writes only a completion line to its own log; no permissions or files are
             ' changed.
